@@ -15,6 +15,7 @@ Imports OrientationValues = DocumentFormat.OpenXml.Spreadsheet.OrientationValues
 Imports SheetViewValues = DocumentFormat.OpenXml.Spreadsheet.SheetViewValues
 Imports SpreadsheetLight.Charts
 Imports SpreadsheetLight.Drawing
+Imports OfficeOpenXml.Drawing.Chart
 
 Namespace SpreadsheetLight
 
@@ -584,13 +585,88 @@ Namespace SpreadsheetLight
             Return New SLTable(startReference, endReference)
         End Function
 
+        ''' <summary>The range's first row holds the headers; a total row is added below it.</summary>
         Public Function InsertTable(table As SLTable) As Boolean
-            Throw New NotImplementedException()
+            Dim a As New ExcelAddress(table.StartRef & ":" & table.EndRef)
+            If a.Rows < 2 Then Return False
+            If table.SortColumn > 0 Then
+                Sheet.Cells(a.Start.Row + 1, a.Start.Column, a.End.Row, a.End.Column).Sort(table.SortColumn - 1, Not table.SortAscending)
+            End If
+            Dim n As Integer = 1
+            While Package.Workbook.Worksheets.Any(Function(w) w.Tables.Any(Function(t) t.Name = "Table" & n))
+                n += 1
+            End While
+            Dim tbl = Sheet.Tables.Add(Sheet.Cells(a.Address), "Table" & n)
+            tbl.TableStyle = SLStyle.ByName(table.Style.ToString(), TableStyles.Medium9)
+            tbl.ShowRowStripes = table.HasBandedRows
+            tbl.ShowColumnStripes = table.HasBandedColumns
+            tbl.ShowFirstColumn = table.HasFirstColumnStyled
+            tbl.ShowLastColumn = table.HasLastColumnStyled
+            If table.HasTotalRow Then
+                tbl.ShowTotal = True
+                For Each kv In table.TotalLabels
+                    tbl.Columns(kv.Key - 1).TotalsRowLabel = kv.Value
+                Next
+                For Each kv In table.TotalFunctions
+                    tbl.Columns(kv.Key - 1).TotalsRowFunction = TotalsFunction(kv.Value)
+                Next
+            End If
+            If table.SortColumn > 0 Then
+                ' Records the sort in the table, as Excel does.
+                Dim x = tbl.TableXml
+                Dim ns = x.DocumentElement.NamespaceURI
+                Dim ss = x.CreateElement("sortState", ns)
+                ss.SetAttribute("ref", ExcelCellBase.GetAddress(a.Start.Row + 1, a.Start.Column, a.End.Row, a.End.Column))
+                Dim sc = x.CreateElement("sortCondition", ns)
+                If Not table.SortAscending Then sc.SetAttribute("descending", "1")
+                Dim col = a.Start.Column + table.SortColumn - 1
+                sc.SetAttribute("ref", ExcelCellBase.GetAddress(a.Start.Row + 1, col, a.End.Row, col))
+                ss.AppendChild(sc)
+                Dim af = x.DocumentElement.Item("autoFilter", ns)
+                If af IsNot Nothing Then x.DocumentElement.InsertAfter(ss, af) Else x.DocumentElement.PrependChild(ss)
+            End If
+            Return True
+        End Function
+
+        Private Shared Function TotalsFunction(f As SLTotalsRowFunctionValues) As RowFunctions
+            Select Case f
+                Case SLTotalsRowFunctionValues.Sum : Return RowFunctions.Sum
+                Case SLTotalsRowFunctionValues.Average : Return RowFunctions.Average
+                Case SLTotalsRowFunctionValues.Minimum : Return RowFunctions.Min
+                Case SLTotalsRowFunctionValues.Maximum : Return RowFunctions.Max
+                Case SLTotalsRowFunctionValues.Count : Return RowFunctions.Count
+                Case SLTotalsRowFunctionValues.CountNumbers : Return RowFunctions.CountNums
+                Case SLTotalsRowFunctionValues.StandardDeviation : Return RowFunctions.StdDev
+                Case SLTotalsRowFunctionValues.Variance : Return RowFunctions.Var
+            End Select
+            Return RowFunctions.None
         End Function
 
         Public Function AddConditionalFormatting(cf As SLConditionalFormatting) As Boolean
-            Throw New NotImplementedException()
+            If Not cf.HasDataBar Then Return False
+            Dim bar = Sheet.ConditionalFormatting.AddDatabar(New ExcelAddress(cf.StartRef & ":" & cf.EndRef), cf.BarColor)
+            bar.ShowValue = Not cf.ShowBarOnly
+            SetBarValue(bar.LowValue, cf.MinType, cf.MinValue)
+            SetBarValue(bar.HighValue, cf.MaxType, cf.MaxValue)
+            Return True
         End Function
+
+        Private Shared Sub SetBarValue(v As ExcelConditionalFormattingIconDataBarValue, t As SLConditionalFormatMinMaxValues, value As String)
+            Select Case t
+                Case SLConditionalFormatMinMaxValues.Number, SLConditionalFormatMinMaxValues.Value
+                    v.Type = eExcelConditionalFormattingValueObjectType.Num
+                    v.Value = Val(value)
+                Case SLConditionalFormatMinMaxValues.Percent
+                    v.Type = eExcelConditionalFormattingValueObjectType.Percent
+                    v.Value = Val(value)
+                Case SLConditionalFormatMinMaxValues.Percentile
+                    v.Type = eExcelConditionalFormattingValueObjectType.Percentile
+                    v.Value = Val(value)
+                Case SLConditionalFormatMinMaxValues.Formula
+                    v.Type = eExcelConditionalFormattingValueObjectType.Formula
+                    v.Formula = value
+            End Select
+        End Sub
 
 #End Region
 
@@ -601,7 +677,38 @@ Namespace SpreadsheetLight
         End Function
 
         Public Function GetPageSettings(sheetName As String) As SLPageSettings
-            Throw New NotImplementedException()
+            Dim ws = SheetNamed(sheetName)
+            Dim ps As New SLPageSettings
+            If ws Is Nothing Then Return ps
+            Dim pr = ws.PrinterSettings
+            If pr.TopMargin <> 0 OrElse pr.LeftMargin <> 0 Then
+                ps.TopMargin = pr.TopMargin : ps.BottomMargin = pr.BottomMargin
+                ps.LeftMargin = pr.LeftMargin : ps.RightMargin = pr.RightMargin
+                ps.HeaderMargin = pr.HeaderMargin : ps.FooterMargin = pr.FooterMargin
+            End If
+            ' EPPlus throws on reading a setting the sheet does not have yet.
+            Dim paper = Safe(Function() CInt(pr.PaperSize), 0)
+            If paper <> 0 Then ps.PaperSize = CType(paper, SLPaperSizeValues)
+            Dim landscape = Safe(Function() pr.Orientation = eOrientation.Landscape, False)
+            Dim portrait = Safe(Function() pr.Orientation = eOrientation.Portrait, False)
+            If landscape Then ps.Orientation = OrientationValues.Landscape Else If portrait Then ps.Orientation = OrientationValues.Portrait
+            ps.FitToPage = Safe(Function() pr.FitToPage, False)
+            ps.FitWidth = Safe(Function() pr.FitToWidth, 1) : ps.FitHeight = Safe(Function() pr.FitToHeight, 1)
+            ps.ScalePercent = Safe(Function() pr.Scale, 100)
+            If ps.ScalePercent <= 0 Then ps.ScalePercent = 100
+            ps.TabColor = ws.TabColor
+            ps.View = If(ws.View.PageLayoutView, SheetViewValues.PageLayout, If(ws.View.PageBreakView, SheetViewValues.PageBreakPreview, SheetViewValues.Normal))
+            ps.OddHeaderText = If(ws.HeaderFooter.OddHeader.CenteredText, "")
+            ps.OddFooterText = If(ws.HeaderFooter.OddFooter.CenteredText, "")
+            Return ps
+        End Function
+
+        Private Shared Function Safe(Of T)(f As Func(Of T), fallback As T) As T
+            Try
+                Return f()
+            Catch ex As Exception
+                Return fallback
+            End Try
         End Function
 
         Public Sub SetPageSettings(ps As SLPageSettings)
@@ -609,7 +716,28 @@ Namespace SpreadsheetLight
         End Sub
 
         Public Function SetPageSettings(ps As SLPageSettings, sheetName As String) As Boolean
-            Throw New NotImplementedException()
+            Dim ws = SheetNamed(sheetName)
+            If ws Is Nothing Then Return False
+            Dim pr = ws.PrinterSettings
+            pr.TopMargin = CDec(ps.TopMargin) : pr.BottomMargin = CDec(ps.BottomMargin)
+            pr.LeftMargin = CDec(ps.LeftMargin) : pr.RightMargin = CDec(ps.RightMargin)
+            pr.HeaderMargin = CDec(ps.HeaderMargin) : pr.FooterMargin = CDec(ps.FooterMargin)
+            pr.PaperSize = CType(ps.PaperSize, ePaperSize)
+            If ps.Orientation <> OrientationValues.Default Then
+                pr.Orientation = If(ps.Orientation = OrientationValues.Landscape, eOrientation.Landscape, eOrientation.Portrait)
+            End If
+            pr.FitToPage = ps.FitToPage
+            If ps.FitToPage Then
+                pr.FitToWidth = ps.FitWidth : pr.FitToHeight = ps.FitHeight
+            Else
+                pr.Scale = ps.ScalePercent
+            End If
+            If Not ps.TabColor.IsEmpty Then ws.TabColor = ps.TabColor
+            ws.View.PageLayoutView = ps.View = SheetViewValues.PageLayout
+            ws.View.PageBreakView = ps.View = SheetViewValues.PageBreakPreview
+            ws.HeaderFooter.OddHeader.CenteredText = ps.OddHeaderText
+            ws.HeaderFooter.OddFooter.CenteredText = ps.OddFooterText
+            Return True
         End Function
 
 #End Region
@@ -620,9 +748,58 @@ Namespace SpreadsheetLight
             Return New SLChart(Selected, Math.Min(row1, row2), Math.Min(col1, col2), Math.Max(row1, row2), Math.Max(col1, col2))
         End Function
 
+        ''' <summary>Builds the chart on the sheet it was created on, with one series for each row or column after the first.</summary>
         Public Function InsertChart(chart As SLChart) As Boolean
-            Throw New NotImplementedException()
+            Dim ws = SheetNamed(chart.Sheet)
+            If ws Is Nothing OrElse chart.SeriesCount < 1 Then Return False
+            ' EPPlus has no plain 3-D column: it is made as a clustered one and regrouped in ChartXml.
+            Dim ch = ws.Drawings.AddChart("Chart " & (ws.Drawings.Count + 1), If(chart.ChartType = eChartType.Column3D, eChartType.ColumnClustered3D, chart.ChartType))
+            For k As Integer = 1 To chart.SeriesCount
+                Dim vals, cats As String, header As ExcelRange
+                If chart.RowsAreSeries Then
+                    vals = ExcelCellBase.GetAddress(chart.Row1 + k, chart.Col1 + 1, chart.Row1 + k, chart.Col2)
+                    cats = ExcelCellBase.GetAddress(chart.Row1, chart.Col1 + 1, chart.Row1, chart.Col2)
+                    header = ws.Cells(chart.Row1 + k, chart.Col1)
+                Else
+                    vals = ExcelCellBase.GetAddress(chart.Row1 + 1, chart.Col1 + k, chart.Row2, chart.Col1 + k)
+                    cats = ExcelCellBase.GetAddress(chart.Row1 + 1, chart.Col1, chart.Row2, chart.Col1)
+                    header = ws.Cells(chart.Row1, chart.Col1 + k)
+                End If
+                Dim s As ExcelChartSerie
+                If TypeOf ch Is ExcelBubbleChart Then
+                    s = DirectCast(ch, ExcelBubbleChart).Series.Add(vals, cats, vals)
+                Else
+                    s = ch.Series.Add(vals, cats)
+                End If
+                s.HeaderAddress = New ExcelAddress(header.FullAddressAbsolute)
+            Next
+
+            If chart.TitleShown Then
+                ch.Title.Text = chart.Title.Text
+                ch.Title.Overlay = chart.TitleOverlay
+            End If
+            If Not chart.LegendShown Then ch.Legend.Remove()
+            ch.RoundedCorners = chart.RoundedCorners
+            SolidFill(ch.Fill, chart.Fill)
+            SolidFill(ch.PlotArea.Fill, chart.PlotArea.Fill)
+            If ch.XAxis IsNot Nothing AndAlso chart.PrimaryTextAxis.ShowTitle Then ch.XAxis.Title.Text = chart.PrimaryTextAxis.Title.Text
+            If ch.YAxis IsNot Nothing AndAlso chart.PrimaryValueAxis.ShowTitle Then ch.YAxis.Title.Text = chart.PrimaryValueAxis.Title.Text
+            If ch.XAxis IsNot Nothing AndAlso chart.PrimaryTextAxis.Rotated Then ch.XAxis.Font.Bold = False
+            If ch.YAxis IsNot Nothing AndAlso chart.PrimaryValueAxis.Rotated Then ch.YAxis.Font.Bold = False
+
+            Dim top = Math.Floor(chart.Top), left = Math.Floor(chart.Left)
+            ch.SetPosition(CInt(top), CInt((chart.Top - top) * RowPixels), CInt(left), CInt((chart.Left - left) * ColumnPixels))
+            ch.SetSize(CInt(Math.Max(1, chart.Right - chart.Left) * ColumnPixels), CInt(Math.Max(1, chart.Bottom - chart.Top) * RowPixels))
+            ChartXml.Write(ch, chart)
+            Return True
         End Function
+
+        Private Shared Sub SolidFill(target As OfficeOpenXml.Drawing.ExcelDrawingFill, f As SpreadsheetLight.Drawing.SLFill)
+            If f.Color.IsEmpty Then Exit Sub
+            target.Style = Global.eFillStyle.SolidFill
+            target.Color = f.Color
+            target.Transparancy = CInt(f.Transparency)
+        End Sub
 
 #End Region
 
