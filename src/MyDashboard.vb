@@ -27,9 +27,9 @@ Public Class MyDashboard
     Public Property SelectCommand As String = ""
     Public Property Top200 As Boolean = False
     Public Property TableName As String = ""
-    Public Property ColumnNames As Text.StringBuilder
-    Public Property ColumnFormats As Text.StringBuilder
-    Public Property ColumnAlignment As Text.StringBuilder
+    Public Property ColumnNames As System.Text.StringBuilder
+    Public Property ColumnFormats As System.Text.StringBuilder
+    Public Property ColumnAlignment As System.Text.StringBuilder
     Public Property Title As String = ""
 
     Sub New()
@@ -40,9 +40,9 @@ Public Class MyDashboard
 
         Me.Columns = New List(Of MyColumn)
 
-        Me.ColumnNames = New Text.StringBuilder
-        Me.ColumnFormats = New Text.StringBuilder
-        Me.ColumnAlignment = New Text.StringBuilder
+        Me.ColumnNames = New System.Text.StringBuilder
+        Me.ColumnFormats = New System.Text.StringBuilder
+        Me.ColumnAlignment = New System.Text.StringBuilder
 
     End Sub
 
@@ -62,9 +62,9 @@ Public Class MyDashboard
         Dim FieldName As String
 
         ' These are rebuilt on every call, so calling this twice does not duplicate entries.
-        Me.ColumnNames = New Text.StringBuilder
-        Me.ColumnFormats = New Text.StringBuilder
-        Me.ColumnAlignment = New Text.StringBuilder
+        Me.ColumnNames = New System.Text.StringBuilder
+        Me.ColumnFormats = New System.Text.StringBuilder
+        Me.ColumnAlignment = New System.Text.StringBuilder
 
         TC = Me.Columns.Count - 1
         For i = 0 To TC
@@ -259,7 +259,7 @@ Public Class MyDashboard
                         cellAlign = HorizontalAlignmentValues.Center
                 End Select
                 .SetColumnFormatAlignment(i + 1, ColFormat, cellAlign)
-                .AddRow(1, i + 1, MyExcel.ValueTypes.Strings, True, Drawing.Color.LightBlue, cellAlign, ColumnName)
+                .AddRow(1, i + 1, MyExcel.ValueTypes.Strings, True, System.Drawing.Color.LightBlue, cellAlign, ColumnName)
             Next
         End With
 
