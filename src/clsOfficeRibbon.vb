@@ -553,7 +553,7 @@ Public Class clsOfficeRibbon
 
         ' Tabs become root nodes of the permissions tree. AddGroup and AddButton name their
         ' parent's ID, so the tree runs tab, group, button.
-        MasterPermissions &= "clsFineUI.TreeView.AddItem(treePermissions, " & clsDL.QuoteString(TabID) & ", " & clsDL.QuoteString(TabText) & ", FineUI.Icon.Folder, " & clsDL.Quote & clsDL.Quote & ", True, True, True)" & vbCrLf
+        MasterPermissions &= "clsFineUI.TreeView.AddItem(treePermissions, " & clsDL.QuoteString(TabID) & ", " & clsDL.QuoteString(TabText) & ", FineUI.Icon.Folder, True, True, True)" & vbCrLf
 
     End Sub
     Public Sub AddRibbonContext(ByVal ContextID As String, Optional ByVal ContextText As String = "", Optional ByVal ContextVisible As Boolean = False, Optional ByVal ContextColor As String = "transparent")
@@ -1135,7 +1135,7 @@ Public Class clsOfficeRibbon
     ''' </summary>
     Public Sub AddCat(ByVal GroupID As String, ByVal TabID As String, ByVal GroupText As String, Optional ByVal GroupShowExpander As Boolean = False, Optional ByVal GroupToolTip As String = "", Optional ByVal GroupVisible As Boolean = True, Optional ByVal GroupClickEvent As String = Nothing)
         ' this is used when you a aButtonGroup that has no group zone . Note: Instead of used AddBUtton Group you use addButton
-        AddGroup(GroupID, TabID, GroupText, GroupShowExpander, GroupToolTip, GroupVisible, GroupClickEvent, True)
+        AddGroup(TabID, GroupID, GroupText, GroupShowExpander, GroupToolTip, GroupVisible, GroupClickEvent, True)
 
     End Sub
     ''' <summary>
@@ -1161,7 +1161,7 @@ Public Class clsOfficeRibbon
 
         t.Groups.Add(g)
         AddHandler g.Click, AddressOf GrpClick
-        MasterPermissions &= "clsFineUI.TreeView.AddChildItem(treePermissions, " & clsDL.QuoteString(TabID) & ", " & clsDL.QuoteString(GroupID) & ", " & clsDL.QuoteString(GroupText) & ", FineUI.Icon.Folder, " & clsDL.QuoteString("") & ", True, True, True)" & vbCrLf
+        MasterPermissions &= "clsFineUI.TreeView.AddChildItem(treePermissions, " & clsDL.QuoteString(TabID) & ", " & clsDL.QuoteString(GroupID) & ", " & clsDL.QuoteString(GroupText) & ", FineUI.Icon.Folder, Expanded:=True, EnableCheckBox:=True, EnablePostBack:=True, AutoPostBack:=True)" & vbCrLf
         ' Closing tags are written ahead of the new group's opening tags, so they close the group
         ' that is still open; the last group needs its own RibbonGroupEnd.
         If GroupEnd = True Then RibbonGroupEnd()
