@@ -161,8 +161,14 @@ Namespace System.Data.SqlServerCe
         Public Overrides Function NextResult() As Boolean
             Return R.NextResult()
         End Function
+        ' SQL Server Compact gives a precision and scale for every column; SQLite leaves them empty for non-numbers.
         Public Overrides Function GetSchemaTable() As DataTable
-            Return R.GetSchemaTable()
+            Dim t As DataTable = R.GetSchemaTable()
+            For Each row As DataRow In t.Rows
+                If row.IsNull("NumericPrecision") Then row("NumericPrecision") = 0
+                If row.IsNull("NumericScale") Then row("NumericScale") = 0
+            Next
+            Return t
         End Function
         Public Overrides Sub Close()
             R.Close()
