@@ -1300,8 +1300,8 @@ Public Class MyExcel
     Public Sub SetRangeName(strRangeName As String, strSheetName As String, StartRange As String, EndRange As String)
         If Me.IsOpen Then
             ' Builds an absolute reference from the letters and digits of each cell, with the
-            ' letters upper-cased. Example: sheet "Data", "a1" and "C10" give "Data!$A$1:C$10".
-            Me.Document.SetDefinedName(strRangeName, strSheetName & "!$" & ExtractAlpha(StartRange) & "$" & ExtractNumbers(StartRange) & ":" & ExtractAlpha(EndRange) & "$" & ExtractNumbers(EndRange))
+            ' letters upper-cased. Example: sheet "Data", "a1" and "C10" give "Data!$A$1:$C$10".
+            Me.Document.SetDefinedName(strRangeName, strSheetName & "!$" & ExtractAlpha(StartRange) & "$" & ExtractNumbers(StartRange) & ":$" & ExtractAlpha(EndRange) & "$" & ExtractNumbers(EndRange))
         Else
             Throw New Exception("The Excel File should be opened.")
         End If
@@ -1627,7 +1627,7 @@ Public Class MyExcel
         HttpContext.Current.Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
         ' The header names the download. The body is the whole workbook saved straight into the
         ' response stream, so no file is written on the server.
-        HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename=" & Me.FileName)
+        HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename=" & Path.GetFileName(Me.FileName))
 
         Me.Document.SaveAs(HttpContext.Current.Response.OutputStream)
         ' Response.End stops the request by raising ThreadAbortException. No code after View runs
@@ -1900,10 +1900,11 @@ Public Class MyExcel
             oSLStyle.Font.FontSize = iFontSize
             ' The KnownColor value is turned into a Color. The default is black.
             oSLStyle.Font.FontColor = Color.FromKnownColor(cFontColor)
+            oSLStyle.Font.Bold = bFontBold
             oSLStyle.Font.Italic = bFontItalic
             '  These values won't affect other cells in the same row or column.
             oSLStyle.Font.Strike = bStrike
-            oSLStyle.Font.Underline = UnderlineValues.None
+            oSLStyle.Font.Underline = If(bUnderline, UnderlineValues.Single, UnderlineValues.None)
 
             ' Don't forget to save the style to the cell
             Me.Document.SetCellStyle(RowNumber, ColumnNumber, oSLStyle)
@@ -1920,10 +1921,11 @@ Public Class MyExcel
             oSLStyle.Font.FontName = sFontName
             oSLStyle.Font.FontSize = iFontSize
             oSLStyle.Font.FontColor = Color.FromKnownColor(cFontColor)
+            oSLStyle.Font.Bold = bFontBold
             oSLStyle.Font.Italic = bFontItalic
             '  These values won't affect other cells in the same row or column.
             oSLStyle.Font.Strike = bStrike
-            oSLStyle.Font.Underline = UnderlineValues.None
+            oSLStyle.Font.Underline = If(bUnderline, UnderlineValues.Single, UnderlineValues.None)
 
             ' Don't forget to save the style to the cell
             Me.Document.SetCellStyle(CellReference, oSLStyle)
@@ -2258,10 +2260,11 @@ Public Class MyExcel
     End Sub
 
     Public Sub CloseWorkBook()
-        ' Only the Document reference is dropped. IsOpen stays True and the file names are kept,
-        ' so call CreateWorkBook, OpenWorkBook or OpenWorkBookFromTemplate before using any other
+        ' The Document reference is dropped and IsOpen cleared; the file names are kept, so call
+        ' CreateWorkBook, OpenWorkBook or OpenWorkBookFromTemplate before using any other
         ' member.
         Me.Document = Nothing
+        Me.IsOpen = False
     End Sub
 
 #Region "SAVING"
@@ -2279,10 +2282,11 @@ Public Class MyExcel
 
     Public Sub SaveAs(strFileName As String)
         If Me.IsOpen Then
-            ' strFileName is used as given, without WebSite.MapPath, and becomes FileName for
-            ' later Save calls. The file deleted first is OriginalFile, not strFileName.
+            ' strFileName is used as given, without WebSite.MapPath, and becomes FileName and
+            ' OriginalFile for later Save calls. The file it replaces is deleted first.
             Me.FileName = strFileName
-            WebSite.File_Delete(Me.OriginalFile)
+            Me.OriginalFile = strFileName
+            WebSite.File_Delete(strFileName)
             Me.Document.SaveAs(strFileName)
         Else
             Throw New Exception("The Excel file should be opened.")

@@ -399,7 +399,10 @@ Namespace SpreadsheetLight
         Public Function SetColumnWidth(col1 As Integer, col2 As Integer, width As Double) As Boolean
             If col1 < 1 OrElse col2 < col1 Then Return False
             For c As Integer = col1 To col2
+                ' EPPlus shows a hidden column again when its width is set.
+                Dim hidden = Sheet.Column(c).Hidden
                 Sheet.Column(c).Width = width
+                Sheet.Column(c).Hidden = hidden
             Next
             Return True
         End Function
@@ -411,7 +414,9 @@ Namespace SpreadsheetLight
         Public Function SetRowHeight(row1 As Integer, row2 As Integer, height As Double) As Boolean
             If row1 < 1 OrElse row2 < row1 Then Return False
             For r As Integer = row1 To row2
+                Dim hidden = Sheet.Row(r).Hidden
                 Sheet.Row(r).Height = height
+                Sheet.Row(r).Hidden = hidden
             Next
             Return True
         End Function
@@ -540,15 +545,20 @@ Namespace SpreadsheetLight
             If row < 1 OrElse col < 1 Then Return False
             Dim old = Sheet.Comments(New ExcelCellAddress(row, col))
             If old IsNot Nothing Then Sheet.Comments.Remove(old)
-            Dim cm = Sheet.Comments.Add(Sheet.Cells(row, col), "", comment.Author)
-            cm.RichText.Clear()
-            For Each run In comment.Text.Runs
-                Dim rt = cm.RichText.Add(run.Key)
+            Dim runs = comment.Text.Runs
+            Dim cm = Sheet.Comments.Add(Sheet.Cells(row, col), If(runs.Count = 0, "", runs(0).Key), comment.Author)
+            For k As Integer = 0 To runs.Count - 1
+                Dim run = runs(k)
+                Dim rt = If(k = 0, cm.RichText(0), cm.RichText.Add(run.Key))
                 If run.Value IsNot Nothing Then
                     rt.FontName = run.Value.FontName
                     rt.Size = CSng(run.Value.FontSize)
                     rt.Bold = run.Value.Bold
                     rt.Italic = run.Value.Italic
+                Else
+                    ' EPPlus starts a run with the previous one's font.
+                    rt.Bold = False
+                    rt.Italic = False
                 End If
             Next
             Return True
@@ -597,11 +607,6 @@ Namespace SpreadsheetLight
                 n += 1
             End While
             Dim tbl = Sheet.Tables.Add(Sheet.Cells(a.Address), "Table" & n)
-            tbl.TableStyle = SLStyle.ByName(table.Style.ToString(), TableStyles.Medium9)
-            tbl.ShowRowStripes = table.HasBandedRows
-            tbl.ShowColumnStripes = table.HasBandedColumns
-            tbl.ShowFirstColumn = table.HasFirstColumnStyled
-            tbl.ShowLastColumn = table.HasLastColumnStyled
             If table.HasTotalRow Then
                 tbl.ShowTotal = True
                 For Each kv In table.TotalLabels
@@ -611,10 +616,19 @@ Namespace SpreadsheetLight
                     tbl.Columns(kv.Key - 1).TotalsRowFunction = TotalsFunction(kv.Value)
                 Next
             End If
+            ' The style is written straight into the table's XML: EPPlus drops the whole
+            ' tableStyleInfo when banded columns are switched off.
+            Dim x = tbl.TableXml
+            Dim ns = x.DocumentElement.NamespaceURI
+            Dim info = x.DocumentElement.Item("tableStyleInfo", ns)
+            If info Is Nothing Then info = DirectCast(x.DocumentElement.AppendChild(x.CreateElement("tableStyleInfo", ns)), Xml.XmlElement)
+            info.SetAttribute("name", "TableStyle" & table.Style.ToString())
+            info.SetAttribute("showFirstColumn", If(table.HasFirstColumnStyled, "1", "0"))
+            info.SetAttribute("showLastColumn", If(table.HasLastColumnStyled, "1", "0"))
+            info.SetAttribute("showRowStripes", If(table.HasBandedRows, "1", "0"))
+            info.SetAttribute("showColumnStripes", If(table.HasBandedColumns, "1", "0"))
             If table.SortColumn > 0 Then
                 ' Records the sort in the table, as Excel does.
-                Dim x = tbl.TableXml
-                Dim ns = x.DocumentElement.NamespaceURI
                 Dim ss = x.CreateElement("sortState", ns)
                 ss.SetAttribute("ref", ExcelCellBase.GetAddress(a.Start.Row + 1, a.Start.Column, a.End.Row, a.End.Column))
                 Dim sc = x.CreateElement("sortCondition", ns)
@@ -644,7 +658,8 @@ Namespace SpreadsheetLight
 
         Public Function AddConditionalFormatting(cf As SLConditionalFormatting) As Boolean
             If Not cf.HasDataBar Then Return False
-            Dim bar = Sheet.ConditionalFormatting.AddDatabar(New ExcelAddress(cf.StartRef & ":" & cf.EndRef), cf.BarColor)
+            Dim a As New ExcelAddress(cf.StartRef & ":" & cf.EndRef)
+            Dim bar = Sheet.ConditionalFormatting.AddDatabar(New ExcelAddress(ExcelCellBase.GetAddress(a.Start.Row, a.Start.Column, a.End.Row, a.End.Column)), cf.BarColor)
             bar.ShowValue = Not cf.ShowBarOnly
             SetBarValue(bar.LowValue, cf.MinType, cf.MinValue)
             SetBarValue(bar.HighValue, cf.MaxType, cf.MaxValue)
