@@ -1,5 +1,5 @@
 ' Part of the SpreadsheetLight stand-in: what EPPlus 4.5 has no members for (hidden title, rotated
-' axis text, data labels of each series, colours of single data points) is written into the
+' axis text, data labels of each series, colours of series and of single data points) is written into the
 ' chart's XML directly.
 Imports System.Xml
 Imports OfficeOpenXml.Drawing.Chart
@@ -75,14 +75,46 @@ Namespace SpreadsheetLight
                 If bodyPr IsNot Nothing Then bodyPr.SetAttribute("rot", "-5400000") : bodyPr.SetAttribute("vert", "horz")
             Next
 
-            ' Surface series take neither data labels nor point colours.
-            If x.SelectSingleNode("//c:surfaceChart|//c:surface3DChart", ns) IsNot Nothing Then Exit Sub
+            ' Each series gets its colour written out (readers without the workbook theme draw
+            ' nothing otherwise): lines for line, scatter and radar series, fills for the rest.
             Dim series = x.SelectNodes("//c:plotArea/*/c:ser", ns)
+            Dim lines = x.SelectSingleNode("//c:plotArea/c:lineChart|//c:plotArea/c:scatterChart|//c:plotArea/c:radarChart", ns) IsNot Nothing
             For k As Integer = 1 To series.Count
                 Dim ser = series(k - 1)
-                For Each kv In chart.PointFills.Where(Function(p) p.Key.Item1 = k).OrderBy(Function(p) p.Key.Item2)
+                If ser.SelectSingleNode("c:spPr", ns) Is Nothing Then
+                    Dim f As New SpreadsheetLight.Drawing.SLFill
+                    f.SetSolidFill(Palette(k - 1), 0)
+                    Dim spPr = SolidFill(x, f)
+                    If lines Then
+                        Dim ln = x.CreateElement("a", "ln", A)
+                        ln.SetAttribute("w", "28575")
+                        ln.AppendChild(spPr.FirstChild)
+                        spPr.AppendChild(ln)
+                    End If
+                    ser.InsertAfter(spPr, If(ser.SelectSingleNode("c:tx", ns), ser.SelectSingleNode("c:order", ns)))
+                End If
+            Next
+
+            ' Surface series take neither data labels nor point colours.
+            If x.SelectSingleNode("//c:surfaceChart|//c:surface3DChart", ns) IsNot Nothing Then Exit Sub
+            ' Pie slices each take their own colour, as the chart's varied colours would give them.
+            Dim pie = x.SelectSingleNode("//c:plotArea/c:pieChart|//c:plotArea/c:pie3DChart|//c:plotArea/c:ofPieChart|//c:plotArea/c:doughnutChart", ns) IsNot Nothing
+            Dim points = If(chart.RowsAreSeries, chart.Col2 - chart.Col1, chart.Row2 - chart.Row1)
+            For k As Integer = 1 To series.Count
+                Dim ser = series(k - 1)
+                Dim fills As New SortedDictionary(Of Integer, SpreadsheetLight.Drawing.SLFill)
+                If pie Then
+                    For i As Integer = 1 To points
+                        fills(i) = New SpreadsheetLight.Drawing.SLFill
+                        fills(i).SetSolidFill(Palette(i - 1), 0)
+                    Next
+                End If
+                For Each kv In chart.PointFills.Where(Function(p) p.Key.Item1 = k)
+                    fills(kv.Key.Item2) = kv.Value
+                Next
+                For Each kv In fills
                     Dim dPt = x.CreateElement("c", "dPt", C)
-                    Value(dPt, "idx", kv.Key.Item2 - 1)
+                    Value(dPt, "idx", kv.Key - 1)
                     dPt.AppendChild(SolidFill(x, kv.Value))
                     InsertBeforeData(ser, dPt, ns)
                 Next
@@ -104,6 +136,11 @@ Namespace SpreadsheetLight
                 End If
             Next
         End Sub
+
+        Private Function Palette(i As Integer) As System.Drawing.Color
+            Dim colours() As String = {"#4F81BD", "#C0504D", "#9BBB59", "#8064A2", "#4BACC6", "#F79646"}
+            Return System.Drawing.ColorTranslator.FromHtml(colours(i Mod colours.Length))
+        End Function
 
         Private Sub Value(parent As XmlElement, name As String, v As Object)
             Dim e = parent.OwnerDocument.CreateElement("c", name, C)

@@ -231,7 +231,7 @@ Namespace SpreadsheetLight
             If row < 1 OrElse col < 1 Then Return False
             Dim c = Sheet.Cells(row, col)
             c.StyleID = 0
-            style.ApplyTo(c.Style)
+            style.ApplyTo(c.Style, SLStyle.FromExcel(c.Style))
             Return True
         End Function
 
@@ -251,7 +251,7 @@ Namespace SpreadsheetLight
             Dim before = GetColumnStyle(col)
             Dim column = Sheet.Column(col)
             column.StyleID = 0
-            style.ApplyTo(column.Style)
+            style.ApplyTo(column.Style, SLStyle.FromExcel(column.Style))
             If Sheet.Dimension IsNot Nothing Then
                 For Each c In Sheet.Cells(1, col, Sheet.Dimension.End.Row, col)
                     style.ApplyTo(c.Style, before)
@@ -812,8 +812,9 @@ Namespace SpreadsheetLight
         Private Shared Sub SolidFill(target As OfficeOpenXml.Drawing.ExcelDrawingFill, f As SpreadsheetLight.Drawing.SLFill)
             If f.Color.IsEmpty Then Exit Sub
             target.Style = Global.eFillStyle.SolidFill
-            target.Color = f.Color
+            ' Transparency first: EPPlus puts its own default colour in when it is set on a new fill.
             target.Transparancy = CInt(f.Transparency)
+            target.Color = f.Color
         End Sub
 
 #End Region
