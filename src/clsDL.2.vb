@@ -1,5 +1,5 @@
 Imports System.Runtime.InteropServices
-Imports System.Data.SqlClient
+Imports System.Data.OleDb
 
 Partial Public Class clsDL
 
@@ -9,7 +9,7 @@ Partial Public Class clsDL
         ''' Schema restrictions are catalog, owner, table and column. Only the table is fixed, so
         ''' names come back in the order GetSchema lists them.
         ''' </summary>
-        Public Shared Function ColumnNames(ByRef excelCon As SqlConnection, strTable As String) As List(Of String)
+        Public Shared Function ColumnNames(ByRef excelCon As OleDbConnection, strTable As String) As List(Of String)
 
             Dim lstCols As New List(Of String)
 
@@ -27,7 +27,7 @@ Partial Public Class clsDL
         ''' <summary>
         ''' Same lookup, joined into one string without a trailing delimiter.
         ''' </summary>
-        Public Shared Function ColumnNames(ByRef excelCon As SqlConnection, strTable As String, ByVal Delim As String) As String
+        Public Shared Function ColumnNames(ByRef excelCon As OleDbConnection, strTable As String, ByVal Delim As String) As String
 
             Dim Cols As String = ""
 
@@ -43,10 +43,10 @@ Partial Public Class clsDL
         End Function
 
 
-        Public Shared Function OpenConnection(ByVal strFile As String, Optional bHasHeader As Boolean = True) As SqlConnection
+        Public Shared Function OpenConnection(ByVal strFile As String, Optional bHasHeader As Boolean = True) As OleDbConnection
 
             Dim connString As String
-            Dim conn As New SqlConnection
+            Dim conn As New OleDbConnection
             Dim strHDR As String
 
             strHDR = IIf(bHasHeader, "YES", "NO")
@@ -68,13 +68,13 @@ Partial Public Class clsDL
         Public Function TableNames(ByVal strFile As String, Optional Delim As String = ";") As String
 
 
-            Dim cn As New SqlConnection
+            Dim cn As New OleDbConnection
             Dim DTTables As DataTable
             Dim strName As String = ""
 
             Dim strTemp As String = ""
             cn = OpenConnection(strFile, False)
-            DTTables = cn.GetSchema(SqlClientMetaDataCollectionNames.Tables)
+            DTTables = cn.GetSchema(OleDbMetaDataCollectionNames.Tables)
             For Each dr As DataRow In DTTables.Rows
                 strName = dr("table_name").ToString
                 If Right(strName, 1) = "$" Then
@@ -90,14 +90,14 @@ Partial Public Class clsDL
         ''' Same filter on a connection the caller opened and still owns. The connection is left
         ''' open.
         ''' </summary>
-        Public Function TableNames(ByRef excelCon As SqlConnection, Optional Delim As String = ";") As String
+        Public Function TableNames(ByRef excelCon As OleDbConnection, Optional Delim As String = ";") As String
 
 
             Dim DTTables As DataTable
             Dim strName As String = ""
 
             Dim strTemp As String = ""
-            DTTables = excelCon.GetSchema(SqlClientMetaDataCollectionNames.Tables)
+            DTTables = excelCon.GetSchema(OleDbMetaDataCollectionNames.Tables)
             For Each dr As DataRow In DTTables.Rows
                 strName = dr("table_name").ToString
                 If Right(strName, 1) = "$" Then
@@ -110,15 +110,15 @@ Partial Public Class clsDL
         End Function
 
         ' ------------------------------------EXCEL SHEET IN DATATABLE -------------------------------------
-        Public Function Excel_OpenDataTable(ByRef excelCon As SqlConnection, ByVal strSheetName As String) As DataTable
+        Public Function Excel_OpenDataTable(ByRef excelCon As OleDbConnection, ByVal strSheetName As String) As DataTable
 
             Dim ds As New System.Data.DataSet()
-            Dim OleDbda As SqlDataAdapter
+            Dim OleDbda As OleDbDataAdapter
 
             ' "$" is appended when missing, so "Sheet1" and "Sheet1$" name the same table. Only
             ' the first result table is returned.
             If Right(strSheetName, 1) <> "$" Then strSheetName = strSheetName & "$"
-            OleDbda = New SqlDataAdapter("Select * FROM [" & strSheetName & "]", excelCon)
+            OleDbda = New OleDbDataAdapter("Select * FROM [" & strSheetName & "]", excelCon)
             OleDbda.Fill(ds)
             Return ds.Tables(0)
 

@@ -108,7 +108,7 @@ Partial Public Class clsDL
 
             TheTable.Font.Name = FontName
             TheTable.Font.Size = Val(FontSize)
-            TheTable.CellPadding = 2
+            TheTable.CellPadding = CellPadding
         End Sub
 
     End Class

@@ -896,7 +896,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
     Public Shared Function BuildInsertCommand(TableName As String, strFields As String, Optional ByVal Delim As String = ";") As String
         Dim strValues As String = clsDL.MvPrefixBy(strFields, "@", Delim)
 
-        Return "INSERT INTO [" & TableName & "] (" & strFields & ") VALUES (" & strValues & ")"
+        Return "INSERT INTO [" & TableName & "] (" & Replace(strFields, Delim, ",") & ") VALUES (" & Replace(strValues, Delim, ",") & ")"
 
     End Function
 
@@ -947,17 +947,19 @@ Public Class clsDL : Implements INotifyPropertyChanged
         Next
 
         If Reverse Then
+            MvFromArray = ""
             For Counter = iMax To StartingAt Step -1
                 strValue = vArray(Counter)
                 If TrimItem Then strValue = strValue.Trim
                 If ExcludeBlank And Len(strValue.Trim) = 0 Then Continue For
-                If Counter = iMax Then
+                If Counter = StartingAt Then
                     MvFromArray = MvFromArray & strValue
                 Else
                     MvFromArray = MvFromArray & strValue & Delim
                 End If
             Next
         End If
+        If ExcludeBlank Then MvFromArray = RemDelim(MvFromArray, Delim)
 
     End Function
 
@@ -1091,7 +1093,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
                 intVMMax = UBound(arrSplitString)
                 For Counter = 0 To intVMMax
                     strValue = arrSplitString(Counter)
-                    If Not lstValues.Contains(strValue.ToLower) Then
+                    If Not lstValues.Contains(strValue) Then
                         lstValues.Add(Item:=strValue)
                     End If
                 Next
@@ -1581,7 +1583,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
     Public Shared Function MVLastItem(ByVal StringMv As String, Optional ByVal Delim As String = "") As String
         ' This function shall return the last item of a multivalue
 
-        MVLastItem = MvField(StringMv, -1, Delim)
+        MVLastItem = MvField(StringMv, -1, IIf(Len(Delim) = 0, VM, Delim))
     End Function
 
     Public Shared Function MvRest(ByVal strData As String, Optional ByVal startPos As Integer = 1, Optional ByVal Delim As String = "") As String
@@ -1875,6 +1877,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         Dim Counter, intItemCount As Integer
         Dim arrVMData() As String = New String() {}
+        If Len(Delim) = 0 Then Delim = VM
 
         intItemCount = StrParse(arrVMData, strValue, Delim)
 
@@ -1882,7 +1885,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
             arrVMData(Counter) = MakeMoney(arrVMData(Counter))
         Next
 
-        Return Join(arrVMData, Delim)
+        Return MvFromArray(arrVMData, Delim)
 
     End Function
 #End Region
