@@ -57,6 +57,7 @@ Public Class ClsDLTests
 
     <Fact>
     Public Sub MultiValueEditing()
+        UseCulture("en-US")
         Assert.Equal("a;b", clsDL.MvRemoveDuplicates(" a;b;;a ;b", ";"))
         Assert.Equal("a;b", clsDL.MvRemoveBlanks("a; ;b", ";"))
         Assert.Equal("100.00;2500.00", clsDL.MvRemoveNoMoney("100;0;abc;2,500", ";"))
