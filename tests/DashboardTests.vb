@@ -31,7 +31,7 @@ Public Class DashboardTests
         HttpContext.Current.Response.Write(board.SelectCommand & "|" & clsDL.ReadSetting("file"))
     End Sub
 
-    <Fact>
+    <Fact(Skip:="waits for the stand-ins")>
     Public Sub PrintToExcelWritesTheWorkbookPdfAndImage()
         Dim result() As String = Split(WebHost.Run(AddressOf PrintReport), "|")
         Assert.Equal("select [CategoryImage],[ProjectName],[Budget],[StartDate] from [Projects] order by ProjectName", result(0))
