@@ -73,8 +73,8 @@ Public Class MyChart
     Public Property SavedTo As String
 
     Public Property _plain As Boolean
-    Public Property _pieLabelsOutside As String
-    Public Property _pieLabelsInside As String
+    Public Property _pieLabelsOutside As Boolean
+    Public Property _pieLabelsInside As Boolean
 
     ''' <summary>
     ''' Sets only the stored font and the chart size. No chart area or legend exists yet, so call
@@ -1242,7 +1242,7 @@ Public Class MyChart
     ''' </summary>
     ReadOnly Property Title As String
         Get
-            Return Chart1.Titles(0).ToString
+            Return Chart1.Titles(0).Text
         End Get
     End Property
     ''' <summary>
@@ -1285,7 +1285,7 @@ Public Class MyChart
             .Item("CollectedLabel") = CollectedLabel
             .Item("CollectedLegendText") = CollectedLabel
             .Item("CollectedSliceExploded") = ExplodeCollected
-            .Item("CollectedColor") = CollectedColor.ToString
+            .Item("CollectedColor") = System.Drawing.ColorTranslator.ToHtml(CollectedColor)
             .Item("CollectedToolTip") = CollectedLabel
         End With
     End Sub
@@ -1295,14 +1295,14 @@ Public Class MyChart
             Return _pieLabelsOutside
         End Get
         Set(ByVal value As Boolean)
-            _pieLabelsOutside = True
+            _pieLabelsOutside = value
             ' Acts only on the series named "Default", as created by Pie_Setup or by AddPiePoint's
             ' default.
             If Series_Exists("Default") = False Then
                 _pieLabelsOutside = False
                 Exit Property
             End If
-            Chart1.Series("Default").Item("PieLabelStyle") = "Outside"
+            If value Then Chart1.Series("Default").Item("PieLabelStyle") = "Outside"
         End Set
     End Property
 
@@ -1311,12 +1311,12 @@ Public Class MyChart
             Return _pieLabelsInside
         End Get
         Set(ByVal value As Boolean)
-            _pieLabelsInside = True
+            _pieLabelsInside = value
             If Series_Exists("Default") = False Then
                 _pieLabelsInside = False
                 Exit Property
             End If
-            Chart1.Series("Default").Item("PieLabelStyle") = "Inside"
+            If value Then Chart1.Series("Default").Item("PieLabelStyle") = "Inside"
         End Set
     End Property
 
