@@ -147,7 +147,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
                 For i As Integer = 0 To slides.Count - 1
                     If i = number - 1 Then Continue For
                     Dim id As String = slides(i).Attribute("id").Value
-                    Dim rel As XElement = rels.Root.Elements(PR + "Relationship").First(Function(e) e.Attribute("Id").Value = slides(i).Attribute(R + "id").Value)
+                    Dim relId As String = slides(i).Attribute(R + "id").Value
+                    Dim rel As XElement = rels.Root.Elements(PR + "Relationship").First(Function(e) e.Attribute("Id").Value = relId)
                     Dim part As String = "ppt/" & rel.Attribute("Target").Value.TrimStart("/"c).Replace("ppt/", "")
                     rel.Remove()
                     ' Slide ids may also be listed in sections and custom shows.
