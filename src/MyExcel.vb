@@ -2475,7 +2475,7 @@ Public Class MyExcel
             excelapp.DisplayAlerts = False
 
             'Open the existing file
-            workbook = excelapp.Workbooks.Open(Me.OriginalFile, objectmissingvalue, objectvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, _
+            workbook = excelapp.Workbooks.Open(WebSite.MapPath(Me.OriginalFile), objectmissingvalue, objectvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, _
                      objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue)
 
             'save the workbook in web page format
@@ -2491,7 +2491,7 @@ Public Class MyExcel
                 ' The output name is OriginalFile plus ".1.mhtml", so "report.xlsx" gives
                 ' "report.xlsx.1.mhtml".
                 readLine = Me.OriginalFile & "." & i.ToString() + ".mhtml"
-                workSheet.SaveAs(readLine, fileformat, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, _
+                workSheet.SaveAs(WebSite.MapPath(readLine), fileformat, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, objectmissingvalue, _
                   objectmissingvalue)
                 Exit While ' We just want to save the first sheet
             End While

@@ -91,6 +91,8 @@ Public Class PowerPointTests
     <Fact>
     Public Sub SaveAsImageWritesThePdfAndAPngOfPage1()
         Dim ppt As New PowerPoint With {.FileName = MakeDeck("deck.pptx", False, {"First page"}, {"Second page"})}
+        ' Without bSaveAsPDF the PDF must already be there.
+        Assert.Throws(Of FileNotFoundException)(Function() ppt.SaveAsImage())
         Dim png As String = ppt.SaveAsImage(True)
         Assert.Equal(Path.Combine(Folder, "deck.png"), png)
         Dim pdf As String = File.ReadAllText(Path.Combine(Folder, "deck.pdf"))
@@ -114,5 +116,69 @@ Public Class PowerPointTests
         Directory.CreateDirectory(outDir)
         ppt.PublishSlides(New Uri(outDir).AbsoluteUri, True, 0)
         Assert.Equal({"One", "Three", "Two"}, Directory.GetFiles(outDir).Select(Function(f) SlideTexts(f).Single()).OrderBy(Function(t) t))
+    End Sub
+End Class
+
+' Job X11: the exports of a workbook that MyExcel wrote.
+Public Class ExcelExportTests
+    Implements IDisposable
+
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "seldeto-xls-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsImageWritesThePdfAndAPngOfPage1()
+        Directory.CreateDirectory(Folder)
+        Dim xl As New MyExcel
+        xl.CreateWorkBook(Path.Combine(Folder, "sales.xlsx"))
+        xl.SetCellValue(1, 1, "North")
+        xl.Save()
+        xl.SaveAsImage(True)
+        Assert.Equal(Path.Combine(Folder, "sales.xlsx.pdf"), xl.PDFFileName)
+        Assert.Equal(Path.Combine(Folder, "sales.xlsx.pdf.png"), xl.ImageFileName)
+        Assert.StartsWith("%PDF", File.ReadAllText(xl.PDFFileName))
+        Using image As New System.Drawing.Bitmap(xl.ImageFileName)
+            Assert.True(image.Height > image.Width)
+        End Using
+        ' A workbook that cannot be opened gives no PDF and no exception; an old PDF is removed.
+        File.WriteAllText(Path.Combine(Folder, "gone.xlsx.pdf"), "old")
+        xl.SaveAsPDF(Path.Combine(Folder, "gone.xlsx"))
+        Assert.False(File.Exists(Path.Combine(Folder, "gone.xlsx.pdf")))
+    End Sub
+
+    Public Shared Sub MhtmlPage()
+        Dim xl As New MyExcel
+        xl.CreateWorkBook("~/sales.xlsx")
+        xl.SetCellValue(1, 1, "North")
+        xl.AddWorkSheet("Other")
+        xl.SetCellValue(1, 1, "Elsewhere")
+        xl.Save()
+        HttpContext.Current.Response.Write(xl.SaveAsMHTML())
+    End Sub
+
+    Public Shared Sub MissingMhtmlPage()
+        Dim xl As New MyExcel With {.OriginalFile = "~/missing.xlsx"}
+        Try
+            xl.SaveAsMHTML()
+        Catch ex As Exception
+            HttpContext.Current.Response.Write(ex.GetType().FullName)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsMHTMLWritesTheFirstSheetAsAWebArchive()
+        Assert.Equal("~/sales.xlsx.1.mhtml", WebHost.Run(AddressOf MhtmlPage))
+        Dim archive As String = File.ReadAllText(Path.Combine(WebHost.Folder, "sales.xlsx.1.mhtml"))
+        Dim boundary As String = Text.RegularExpressions.Regex.Match(archive, "boundary=""([^""]+)""").Groups(1).Value
+        Dim htmlPart As String = archive.Split({"--" & boundary}, StringSplitOptions.None)(1)
+        Assert.Contains("Content-Type: text/html", htmlPart)
+        Dim html As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(htmlPart.Substring(htmlPart.IndexOf(vbCrLf & vbCrLf))))
+        Assert.Contains("North", html)
+        Assert.DoesNotContain("Elsewhere", html)
+        ' Excel's COMException comes out as a plain Exception.
+        Assert.Equal("System.Exception", WebHost.Run(AddressOf MissingMhtmlPage))
     End Sub
 End Class

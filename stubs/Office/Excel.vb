@@ -161,17 +161,15 @@ Namespace Microsoft.Office.Interop.Excel
             End Try
         End Sub
 
-        ' LibreOffice writes every sheet into the body, one after another, separated by a comment
-        ' line of stars; keep only this sheet's part.
+        ' With more than one sheet LibreOffice writes an overview of links and then every sheet,
+        ' each from an anchor "tableN" and separated by a comment line of stars; keep this sheet's part.
         Private Function SheetOnly(html As String) As String
-            Dim bodyStart As Integer = html.IndexOf("<body")
-            bodyStart = html.IndexOf(">", bodyStart) + 1
+            Dim bodyStart As Integer = html.IndexOf(">", html.IndexOf("<body")) + 1
             Dim bodyEnd As Integer = html.LastIndexOf("</body>")
             Dim parts() As String = html.Substring(bodyStart, bodyEnd - bodyStart).Split(New String() {"<!-- *****"}, StringSplitOptions.None)
-            If Index > parts.Length - 1 Then Return html
-            Dim part As String = parts(Index - 1)
-            If Index > 1 Then part = part.Substring(part.IndexOf("-->") + 3)
-            Return html.Substring(0, bodyStart) & part & html.Substring(bodyEnd)
+            Dim anchor As Integer = If(parts.Length < Index, -1, parts(Index - 1).IndexOf("<A NAME=""table", StringComparison.OrdinalIgnoreCase))
+            If anchor < 0 Then Return html
+            Return html.Substring(0, bodyStart) & vbLf & parts(Index - 1).Substring(anchor) & html.Substring(bodyEnd)
         End Function
 
         Private Shared Function Base64Lines(data As Byte()) As String
