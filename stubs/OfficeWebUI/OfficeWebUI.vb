@@ -77,7 +77,8 @@ Namespace OfficeWebUI
 
         Protected Overrides ReadOnly Property TagKey As HtmlTextWriterTag
             Get
-                Return If(Len(NavigateUrl) > 0, HtmlTextWriterTag.A, HtmlTextWriterTag.Span)
+                If Len(NavigateUrl) > 0 Then Return HtmlTextWriterTag.A
+                Return If(Children().Any(), HtmlTextWriterTag.Div, HtmlTextWriterTag.Span)
             End Get
         End Property
 
