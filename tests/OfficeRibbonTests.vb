@@ -128,6 +128,25 @@ Public Class OfficeRibbonTests
     End Sub
 
     <Fact>
+    Public Sub ZonesGalleryExtrasAndExtraControls()
+        Dim r = PageRibbon()
+        Dim html = r.MasterHTML.Length
+        r.AddZone("grpStyle", "fonts", "Fonts")
+        r.AddButton("fonts", "btnFont", "Font", ButtonSize:=Size.Small)
+        r.AddDropDownList("cboSize", "fonts", 40, LabelText:="Size", bShowRedStar:=True)
+        r.AddGalleryExtraItem("btnMore", "galStyles", "More", ButtonSize:=Size.Large)
+        Dim pwd = r.ExtraControlsAreaAddTextBox("Pass Word", 80, "Secret", True)
+        Assert.Equal({"zone_grpStyle", "zone_fonts"}, r.GetGroup("grpStyle").Zones.Select(Function(z) z.ID))
+        Assert.Equal("btnFont", r.GetZone("zone_fonts").Content(0).ID)
+        Assert.Contains("Size <span style=color:red;>*</span>", r.RibbonHTML)
+        Assert.IsType(Of OfficeWebUI.Ribbon.LargeItem)(r.GetGallery("galStyles").ExtraItems.Single())
+        Assert.Equal({"lblPassWord", "txtPassWord"}, r.MasterRibbon.ExtraControlsArea.Select(Function(c) c.ID))
+        Assert.Equal(System.Web.UI.WebControls.TextBoxMode.Password, pwd.TextMode)
+        Assert.StartsWith("</Content>" & vbCrLf & "</OfficeWebUI:GroupZone>" & vbCrLf & "<OfficeWebUI:GroupZone ID=""zone_fonts""", r.MasterHTML.Substring(html))
+        Assert.Contains("<asp:TextBox ID=""txtPassWord"" runat=""server"" visible=""true"" width=""80px"" textmode=""Password"" Tooltip=""Secret"">", r.MasterHTML)
+    End Sub
+
+    <Fact>
     Public Sub PermissionsTurnButtonsOff()
         Dim r = NewRibbon()
         r.UsePermissions = True
