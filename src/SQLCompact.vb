@@ -58,8 +58,7 @@ Public Class SQLCompact
                 Dim val As Object
                 For k As Integer = 0 To TotFields
                     fld = Fields(k).ToString
-                    val = row(fld).ToString
-                    WebSite.File_Update("~/property.txt", fld & "," & val & "," & row(fld).GetType.ToString & vbCrLf)
+                    val = row(fld)
                     Select Case row(fld).GetType.ToString
                         Case "System.DBNull"
                             fld = ""
@@ -101,7 +100,6 @@ Public Class SQLCompact
         TheClass.FieldsToUpdate = clsDL.MvRemoveBlanks(TheClass.FieldsToUpdate, ",")
         ' If Fields Value is an asterisk then all fields will be updated
         If TheClass.FieldsToUpdate = "*" Then TheClass.FieldsToUpdate = Table_FieldNames(KeyField, False, ",")
-        DateIndex = clsDL.MvPrefixBy(TheClass.FieldsToUpdate, "@", ",")
         If TheClass.IsNew = True Then
             sqlCommand = clsDL.BuildInsertCommand(KeyField, TheClass.FieldsToUpdate, ",")
         Else
@@ -219,9 +217,16 @@ Public Class SQLCompact
 
     Public Shared Function DataTable_WriteToServer(ByVal dtTable As DataTable, ByVal Cn As SqlCeConnection) As Boolean
 
-        Using bc As New SqlBulkCopy(Cn.ConnectionString)
-            bc.DestinationTableName = dtTable.TableName
-            bc.WriteToServer(dtTable)
+        Using bc As New SqlCeConnection(Cn.ConnectionString)
+            bc.Open()
+            Dim cm As SqlCeCommand = OpenCommand(clsDL.BuildInsertCommand(dtTable.TableName, DataTableColumnNames(dtTable), ","), bc)
+            For Each r As DataRow In dtTable.Rows
+                cm.Parameters.Clear()
+                For Each c As DataColumn In dtTable.Columns
+                    cm.Parameters.AddWithValue("@" & c.ColumnName, r(c))
+                Next
+                cm.ExecuteNonQuery()
+            Next
             DataTable_WriteToServer = True
         End Using
     End Function
@@ -647,10 +652,14 @@ Public Class SQLCompact
     Public Shared Function UserCanLogin(ByVal usrName As String, ByVal usrPwd As String) As Boolean
         SQLCompact.UserName = usrName
         SQLCompact.PassWord = usrPwd
-        Connection = New SqlCeConnection(SQLCompact.ConnectionString)
-        Connection.Open()
-        Connection.Close()
-        Return True
+        Try
+            Connection = New SqlCeConnection(SQLCompact.ConnectionString)
+            Connection.Open()
+            Connection.Close()
+            Return True
+        Catch ex As SqlCeException
+            Return False
+        End Try
     End Function
 
     Public Overloads Shared Function TableMaxValue(ByVal oCN As SqlCeConnection, ByVal TableName As String, ByVal fldName As String, Optional ByVal sWhere As String = "") As Long
@@ -835,6 +844,11 @@ Public Class SQLCompact
             cFieldValue = FldValues(i)
             r(cFieldName) = cFieldValue
         Next
+        Dim cm As SqlCeCommand = OpenCommand(IIf(r.RowState = DataRowState.Added, clsDL.BuildInsertCommand(TbName, tbFields, ","), clsDL.BuildUpdateCommand(TbName, tbFields, IdxName, ",")))
+        For i = 0 To k
+            cm.Parameters.AddWithValue("@" & FldNames(i), r(FldNames(i)))
+        Next
+        cm.ExecuteNonQuery()
         r.AcceptChanges()
         Connection.Close()
     End Sub
@@ -890,6 +904,7 @@ Public Class SQLCompact
 
         Database = strFileName
         SQLCompact.PassWord = strPassWord
+        SQLCompact.CaseSensitive = bCaseSensitive
         Engine = New SqlCeEngine(ConnectionString)
         Engine.CreateDatabase()
         Engine.Dispose()
@@ -900,13 +915,14 @@ Public Class SQLCompact
         Engine = New SqlCeEngine(ConnectionString)
         Engine.Compact("Data Source=; PassWord = " & strNewPassword)
         Engine.Dispose()
+        PassWord = strNewPassword
     End Sub
     Public Shared Function DatabaseDelete(Optional ByVal dbName As String = "") As Boolean
         If Len(dbName) > 0 Then
             Database = dbName
         End If
-        Files.File_Delete(Database & ".sdf")
-        Return Files.File_Exists(Database & ".sdf")
+        Files.File_Delete(Database)
+        Return Files.File_Exists(Database)
     End Function
     Public Shared Function DatabaseRepair() As Boolean
         Engine = New SqlCeEngine(ConnectionString)
@@ -1246,14 +1262,13 @@ Public Class SQLCompact
         Else
             sq = sourceSQL
         End If
-        cmd = New SqlCeCommand(sq, Connection)
+        cmd = OpenCommand(sq)
         With cmd
             .CommandTimeout = CommandTimeOut
             .CommandType = CommandType.Text
         End With
 
         Reader = cmd.ExecuteReader(CommandBehavior.KeyInfo)
-        tbl = Reader.GetSchemaTable
         tbl.TableName = sourceTb
         tbl.Load(Reader)
         tbl.AcceptChanges()
@@ -1400,42 +1415,18 @@ Public Class SQLCompact
     End Class
 
     Public Overloads Shared Sub TableCopy(ByVal SourceTb As String, ByVal TargetTb As String, Optional ByVal TargetClear As Boolean = True)
-        Dim dr As SqlCeDataReader = Nothing
-        Dim sqlCopy As SqlBulkCopy = Nothing
         Connection = New SqlCeConnection(ConnectionString)
         Connection.Open()
         If TargetClear = True Then
             RunQuery("DELETE FROM [" & TargetTb & "]", Connection)
         End If
-        dr = OpenDataReader("SELECT * FROM [" & SourceTb & "]", Connection)
-        sqlCopy = New SqlBulkCopy(ConnectionString, SqlBulkCopyOptions.KeepIdentity Or SqlBulkCopyOptions.UseInternalTransaction)
-        With sqlCopy
-            .DestinationTableName = TargetTb
-            .BatchSize = 0
-            .BulkCopyTimeout = 30
-            .WriteToServer(dr)
-            .Close()
-        End With
-        dr.Close()
-        sqlCopy = Nothing
+        RunQuery("INSERT INTO [" & TargetTb & "] SELECT * FROM [" & SourceTb & "]", Connection)
     End Sub
     Public Overloads Shared Sub TableCopy(ByVal SourceTb As String, ByVal TargetTb As String, ByVal CN As SqlCeConnection, Optional ByVal TargetClear As Boolean = True)
-        Dim dr As SqlCeDataReader = Nothing
-        Dim sqlCopy As SqlBulkCopy = Nothing
         If TargetClear = True Then
             RunQuery("DELETE FROM [" & TargetTb & "]", CN)
         End If
-        dr = OpenDataReader("SELECT * FROM [" & SourceTb & "]", CN)
-        sqlCopy = New SqlBulkCopy(CN.ConnectionString, SqlBulkCopyOptions.KeepIdentity Or SqlBulkCopyOptions.UseInternalTransaction)
-        With sqlCopy
-            .DestinationTableName = TargetTb
-            .BatchSize = 0
-            .BulkCopyTimeout = 30
-            .WriteToServer(dr)
-            .Close()
-        End With
-        dr.Close()
-        sqlCopy = Nothing
+        RunQuery("INSERT INTO [" & TargetTb & "] SELECT * FROM [" & SourceTb & "]", CN)
     End Sub
     Public Shared Sub OpenDS(ByVal strCommand As String, ByRef NewDS As DataSet)
         Dim del As New SqlCeCommand
@@ -1534,7 +1525,6 @@ Public Class SQLCompact
             ' Nothing Found
             ' returns blank
             myReader.Close()
-            Connection.Close()
             Return ""
         Else
             Dim FldNames() As String = Strings.Split(tbFields, ",")
@@ -1547,7 +1537,6 @@ Public Class SQLCompact
                 Next
             End While
             myReader.Close()
-            Connection.Close()
             Return String.Join(Delim, lst)
         End If
     End Function

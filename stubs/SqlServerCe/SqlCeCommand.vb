@@ -161,9 +161,10 @@ Namespace System.Data.SqlServerCe
         Public Overrides Function NextResult() As Boolean
             Return R.NextResult()
         End Function
-        ' SQL Server Compact gives a precision and scale for every column; SQLite leaves them empty for non-numbers.
+        ' SQL Server Compact gives a precision and scale for every column, and IsIdentity; SQLite leaves them out.
         Public Overrides Function GetSchemaTable() As DataTable
             Dim t As DataTable = R.GetSchemaTable()
+            If Not t.Columns.Contains("IsIdentity") Then t.Columns.Add("IsIdentity", GetType(Boolean), "IsAutoIncrement")
             For Each row As DataRow In t.Rows
                 If row.IsNull("NumericPrecision") Then row("NumericPrecision") = 0
                 If row.IsNull("NumericScale") Then row("NumericScale") = 0
