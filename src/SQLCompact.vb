@@ -43,7 +43,7 @@ Public Class SQLCompact
         Select Case PrimaryKeyType
             Case FieldType.OfString
                 wh = " WHERE [" & PrimaryKey & "] = '" & Replace(PrimaryKeyValue, "'", "''") & "'"
-            Case FieldType.OfInteger
+            Case FieldType.OfInteger, FieldType.OfLong
                 wh = " WHERE [" & PrimaryKey & "] = " & Val(PrimaryKeyValue)
         End Select
         Command = clsDL.BuildSelectCommand(TableName, TheClass.FieldsToUpdate, ",") & wh & ";"
@@ -58,7 +58,7 @@ Public Class SQLCompact
                 Dim val As Object
                 For k As Integer = 0 To TotFields
                     fld = Fields(k).ToString
-                    val = row(fld)
+                    val = row(fld).ToString
                     Select Case row(fld).GetType.ToString
                         Case "System.DBNull"
                             fld = ""
@@ -72,7 +72,7 @@ Public Class SQLCompact
                             clsDL.PropertySet(TheClass, fld, Nothing)
                         End If
                     Else
-                        clsDL.PropertySet(TheClass, fld, val)
+                        clsDL.PropertySet(TheClass, fld, row(Fields(k)))
                     End If
                 Next
             Next

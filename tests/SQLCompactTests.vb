@@ -50,9 +50,9 @@ Public Class SQLCompactTests
 
         SQLCompact.PassWord = "Secret1"
         SQLCompact.DatabaseChangePassword("Other2")
+        Assert.True(SQLCompact.DatabaseRepair())
         Assert.False(SQLCompact.UserCanLogin("sa", "Secret1"))
         Assert.True(SQLCompact.UserCanLogin("sa", "Other2"))
-        Assert.True(SQLCompact.DatabaseRepair())
         Assert.Equal(ConnectionState.Open, SQLCompact.OpenConnection(f, "sa", "Other2").State)
 
         ' Not overwritten: the file and its password stay.
@@ -105,6 +105,13 @@ Public Class SQLCompactTests
         Assert.Equal(4, SQLCompact.RecordCount("People", "ID"))
         Assert.Equal("Cyril;" & New Date(2000, 1, 2).ToString, SQLCompact.RecordReadToMv("People", "ID", "4", "Name,Born", ";", "number"))
 
+        ' A long key; a NULL date leaves the property as it was.
+        Dim bob As New Person
+        SQLCompact.Read("People", "ID", "2", SQLCompact.FieldType.OfLong, bob)
+        Assert.True(bob.Exists)
+        Assert.Equal("Bob", bob.Name)
+        Assert.Equal(Date.MinValue, bob.Born)
+
         Dim missing As New Person
         SQLCompact.Read("People", "ID", "99", SQLCompact.FieldType.OfInteger, missing)
         Assert.False(missing.Exists)
@@ -120,6 +127,9 @@ Public Class SQLCompactTests
         Assert.True(c.Exists)
         Assert.Equal("Oklahoma", c.Name)
         Assert.Equal("Code,Name", c.FieldsToUpdate)
+        SQLCompact.RunQuery("INSERT INTO [Countries] VALUES ('ZZ', NULL)")
+        SQLCompact.Read("Countries", "Code", "ZZ", SQLCompact.FieldType.OfString, c)
+        Assert.Equal("Oklahoma", c.Name)
     End Sub
 
     <Fact>
