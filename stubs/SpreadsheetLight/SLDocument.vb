@@ -20,7 +20,6 @@ Imports OfficeOpenXml.Drawing.Chart
 Namespace SpreadsheetLight
 
     Public Class SLDocument
-        Implements IDisposable
 
         Private Package As ExcelPackage
         Private Selected As String
@@ -648,10 +647,7 @@ Namespace SpreadsheetLight
                 Case SLTotalsRowFunctionValues.Average : Return RowFunctions.Average
                 Case SLTotalsRowFunctionValues.Minimum : Return RowFunctions.Min
                 Case SLTotalsRowFunctionValues.Maximum : Return RowFunctions.Max
-                Case SLTotalsRowFunctionValues.Count : Return RowFunctions.Count
-                Case SLTotalsRowFunctionValues.CountNumbers : Return RowFunctions.CountNums
                 Case SLTotalsRowFunctionValues.StandardDeviation : Return RowFunctions.StdDev
-                Case SLTotalsRowFunctionValues.Variance : Return RowFunctions.Var
             End Select
             Return RowFunctions.None
         End Function
@@ -667,20 +663,11 @@ Namespace SpreadsheetLight
         End Function
 
         Private Shared Sub SetBarValue(v As ExcelConditionalFormattingIconDataBarValue, t As SLConditionalFormatMinMaxValues, value As String)
-            Select Case t
-                Case SLConditionalFormatMinMaxValues.Number, SLConditionalFormatMinMaxValues.Value
-                    v.Type = eExcelConditionalFormattingValueObjectType.Num
-                    v.Value = Val(value)
-                Case SLConditionalFormatMinMaxValues.Percent
-                    v.Type = eExcelConditionalFormattingValueObjectType.Percent
-                    v.Value = Val(value)
-                Case SLConditionalFormatMinMaxValues.Percentile
-                    v.Type = eExcelConditionalFormattingValueObjectType.Percentile
-                    v.Value = Val(value)
-                Case SLConditionalFormatMinMaxValues.Formula
-                    v.Type = eExcelConditionalFormattingValueObjectType.Formula
-                    v.Formula = value
-            End Select
+            ' Automatic leaves EPPlus's lowest and highest value.
+            If t = SLConditionalFormatMinMaxValues.Number Then
+                v.Type = eExcelConditionalFormattingValueObjectType.Num
+                v.Value = Val(value)
+            End If
         End Sub
 
 #End Region
@@ -839,11 +826,6 @@ Namespace SpreadsheetLight
         Public Sub SaveAs(stream As Stream)
             Dim data = Bytes()
             stream.Write(data, 0, data.Length)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Package IsNot Nothing Then Package.Dispose()
-            Package = Nothing
         End Sub
 
 #End Region

@@ -52,10 +52,6 @@ Namespace SpreadsheetLight
     Public Enum SLHeaderFooterFormatCodeValues
         PageNumber
         NumberOfPages
-        SheetName
-        FileName
-        CurrentDate
-        CurrentTime
     End Enum
 
     Public Enum SLTotalsRowFunctionValues
@@ -64,19 +60,12 @@ Namespace SpreadsheetLight
         Minimum
         Maximum
         Average
-        Count
-        CountNumbers
         StandardDeviation
-        Variance
     End Enum
 
     Public Enum SLConditionalFormatMinMaxValues
         Automatic
         Number
-        Percent
-        Percentile
-        Formula
-        Value
     End Enum
 
     ' Numbered as OpenXml's HorizontalAlignmentValues, so SLAlignment.Horizontal takes it as it is.
@@ -322,14 +311,7 @@ Namespace SpreadsheetLight
             OddFooterText &= text.Replace("&", "&&")
         End Sub
         Public Sub AppendOddFooter(code As SLHeaderFooterFormatCodeValues)
-            Select Case code
-                Case SLHeaderFooterFormatCodeValues.PageNumber : OddFooterText &= "&P"
-                Case SLHeaderFooterFormatCodeValues.NumberOfPages : OddFooterText &= "&N"
-                Case SLHeaderFooterFormatCodeValues.SheetName : OddFooterText &= "&A"
-                Case SLHeaderFooterFormatCodeValues.FileName : OddFooterText &= "&F"
-                Case SLHeaderFooterFormatCodeValues.CurrentDate : OddFooterText &= "&D"
-                Case SLHeaderFooterFormatCodeValues.CurrentTime : OddFooterText &= "&T"
-            End Select
+            OddFooterText &= If(code = SLHeaderFooterFormatCodeValues.PageNumber, "&P", "&N")
         End Sub
     End Class
 
