@@ -11,10 +11,15 @@ Imports VAlign = DocumentFormat.OpenXml.Spreadsheet.VerticalAlignmentValues
 
 ''' <summary>MyExcel's workbooks (jobs X1-X10), read back from the saved .xlsx with EPPlus or OpenXml.</summary>
 Public Class ExcelTests
+    Implements IDisposable
     Private ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "seldeto-excel-" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
     End Sub
 
     Private Function NewBook(name As String) As MyExcel
@@ -207,8 +212,9 @@ Public Class ExcelTests
         x.RenameWorkSheet("Sheet1", "First")
         x.MoveWorkSheet("Copy", 1)
         x.AddWorkSheet("Gone")
-        x.SetTabColor("Data", Color.Red)
+        x.SelectWorkSheet("First")
         x.DeleteWorkSheet("Gone")
+        x.SetTabColor("Data", Color.Red)
         For r As Integer = 1 To 5
             x.SetCellValue(r, 2, "r" & r)
         Next
