@@ -333,7 +333,7 @@ Namespace SpreadsheetLight
             Dim ws = SheetNamed(name)
             If ws Is Nothing Then Return False
             Selected = ws.Name
-            Package.Workbook.View.ActiveTab = ws.Index - Package.Workbook.Worksheets.First().Index
+            ws.Select()
             Return True
         End Function
 
