@@ -268,13 +268,13 @@ Public Class SQL
     Public Shared Function MyDateFormat(ByVal strDate As String) As String
         Select Case DatabaseEngine
             Case DbEngineEnum.JETDB
-                Return "#" & Format(strDate, "mm/dd/yyyy") & "#"
+                Return "#" & CDate(strDate).ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#"
             Case DbEngineEnum.SQLDB
                 Return FormatDateTime(CDate(strDate), DateFormat.ShortDate)
             Case DbEngineEnum.MYSQLDB, DbEngineEnum.SQLLite
-                Return "'" & Format(strDate, "yyyy-mm-dd") & "'"
+                Return "'" & CDate(strDate).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "'"
             Case Else
-                Return "#" & Format(strDate, "mm/dd/yyyy") & "#"
+                Return "#" & CDate(strDate).ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#"
         End Select
     End Function
 
@@ -554,7 +554,7 @@ Public Class SQL
                 Case "mdf"
                     DatabaseEngine = DbEngineEnum.SQLDB
                     If TrustedConnection Then sConnectString2 = "Data Source = " & HostName & ";AttachDbFilename='" & Database & "';Integrated Security=SSPI" Else sConnectString2 = "Data Source = " & HostName & ";AttachDbFilename='" & Database & "'; uid = " & UserName & "; password = " & PassWord
-                    Return sConnectString2 & ";Asynchronous Processing=True;Connect Timeout=" & ConnectionTimeout & ";Packet Size=4096"
+                    Return sConnectString2 & ";Connect Timeout=" & ConnectionTimeout & ";Packet Size=4096"
             End Select
 
             Select Case DatabaseEngine
@@ -562,7 +562,7 @@ Public Class SQL
                     If TrustedConnection Then sConnectString2 = "Data Source = " & HostName & "; Initial Catalog = " _
                                 & Database & "; Integrated Security = SSPI" _
                                 Else sConnectString2 = "Data Source = " & HostName & "; Initial Catalog = " & Database & "; uid = " & UserName & "; password = " & PassWord
-                    Return sConnectString2 & ";Asynchronous Processing=true;Connect Timeout=" & ConnectionTimeout & ";Packet Size=4096"
+                    Return sConnectString2 & ";Connect Timeout=" & ConnectionTimeout & ";Packet Size=4096"
                 Case DbEngineEnum.MYSQLDB
                     Return ""
                 Case Else
@@ -707,7 +707,7 @@ Public Class SQL
     Public Shared Function RecordCount(ByVal TableName As String, ByVal KeyField As String) As Integer
         Dim NewDS As New DataSet
         NewDS = OpenDataSet("select count(" & KeyField & ") as Records from [" & TableName & "]")
-        Return NewDS.Tables(0).Rows.Count
+        Return CInt(Val(NewDS.Tables(0).Rows(0).Item("Records").ToString))
 
     End Function
 
@@ -776,12 +776,20 @@ Public Class SQL
         arrFieldValues = Split(TbValues, FieldsValuesDelim)
         mx = UBound(arrFields)
         ReDim Preserve arrFieldValues(CInt(mx))
+        Dim comm As SqlCommand = OpenCommand("")
+        Dim sSets As String = "", sValues As String = ""
         For Cpos = 0 To mx
             fldName = arrFields(CInt(Cpos))
             FldValue = arrFieldValues(CInt(Cpos))
             'Save with proper formatting
             NewRow.Item(fldName) = FldValue
+            comm.Parameters.AddWithValue("@p" & Cpos, FldValue)
+            sSets &= If(Cpos > 0, ", [", "[") & fldName & "] = @p" & Cpos
+            sValues &= If(Cpos > 0, ", @p", "@p") & Cpos
         Next
+        comm.Parameters.AddWithValue("@KeyValue", idxValue)
+        If NewRow.RowState = DataRowState.Added Then comm.CommandText = "INSERT INTO [" & TbName & "] ([" & Join(arrFields, "], [") & "]) VALUES (" & sValues & ")" Else comm.CommandText = "UPDATE [" & TbName & "] SET " & sSets & " WHERE [" & IdxName & "] = @KeyValue"
+        comm.ExecuteNonQuery()
         NewRow.AcceptChanges()
 
         Connection.Close()
@@ -1095,7 +1103,7 @@ Public Class SQL
         command.CommandTimeout = CommandTimeOut
         command.CommandType = CommandType.Text
         Dim reader As SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.KeyInfo)
-        Dim dt As DataTable = reader.GetSchemaTable()
+        Dim dt As DataTable = New DataTable
         dt.TableName = sourceTb
         dt.Load(reader)
         dt.AcceptChanges()
@@ -1159,7 +1167,7 @@ Public Class SQL
         Try
             If TargetClear Then RunQuery("DELETE FROM [" & TargetTb & "]", CN)
             DR = OpenDataReader("SELECT * FROM [" & SourceTb & "]", CN)
-            bulkcopy = New SqlClient.SqlBulkCopy(CN.ConnectionString, SqlClient.SqlBulkCopyOptions.KeepIdentity Or SqlClient.SqlBulkCopyOptions.UseInternalTransaction)
+            bulkcopy = New SqlClient.SqlBulkCopy(ConnectionString, SqlClient.SqlBulkCopyOptions.KeepIdentity Or SqlClient.SqlBulkCopyOptions.UseInternalTransaction)
 
             With bulkcopy
                 .DestinationTableName = TargetTb
