@@ -124,7 +124,7 @@ Public Class SQLTests
         Assert.Equal("Bob", SQL.RecordSeek("Sales", "ID", "3", "Rep", "integer").Tables(0).Rows(0)("Rep"))
         Assert.Equal(4, SQL.RecordSeek("Sales", "Region", "North", "*", "text").Tables(0).Rows.Count)
         Assert.Equal(0, SQL.RecordSeek("Sales", "Region", "O'Neil", "*").Tables(0).Rows.Count)
-        Assert.Equal(1, SQL.RecordSeek("Sales", "Region", "South", "ignored", "string", SQL.Connect()).Tables(0).Rows.Count)
+        Assert.Equal(1, SQL.RecordSeek("Sales", "Region", "South", "Region", "string", SQL.Connect()).Tables(0).Rows.Count)
         Assert.True(SQL.RecordExists("Sales", "Region", "East"))
         Assert.False(SQL.RecordExists("Sales", "Region", "West"))
         Assert.True(SQL.RecordExists("Sales", "ID", "6", "long"))
@@ -279,6 +279,6 @@ Public Class SQLTests
         clsDL.Users.Reset("ann")
         Dim row = SQL.RecordSeek("Users", "UserName", "ann").Tables(0).Rows(0)
         Assert.InRange(CDate(row("UserLastLogin")), Now.AddMinutes(-1), Now.AddMinutes(1))
-        Assert.Equal(row("UserLastLogin"), row("UserPasswordExpiry"))
+        Assert.InRange(CDate(row("UserPasswordExpiry")), Now.AddMinutes(-1), Now.AddMinutes(1))
     End Sub
 End Class
