@@ -116,6 +116,7 @@ Public Class SQLTests
         SQL.Connection.Close()
         SQL.RunQuery("update Sales set Amount = Amount * 2 where Region = 'North'")
         Assert.Equal(20.0, SQL.OpenDataSet("select Amount from Sales where ID = 1", SQL.Connect()).Tables(0).Rows(0)(0))
+        Assert.Equal(208, Assert.Throws(Of SqlException)(Function() SQL.OpenRS("NoSuchTable")).Number)
     End Sub
 
     <Fact>
