@@ -31,7 +31,7 @@ Public Class DashboardTests
         HttpContext.Current.Response.Write(board.SelectCommand & "|" & clsDL.ReadSetting("file"))
     End Sub
 
-    <Fact(Skip:="waits for the stand-ins")>
+    <Fact>
     Public Sub PrintToExcelWritesTheWorkbookPdfAndImage()
         Dim result() As String = Split(WebHost.Run(AddressOf PrintReport), "|")
         Assert.Equal("select [CategoryImage],[ProjectName],[Budget],[StartDate] from [Projects] order by ProjectName", result(0))
@@ -46,7 +46,11 @@ Public Class DashboardTests
             Assert.Equal("    Bridge", ws.Cells(2, 1).Value)
             Assert.Equal(1234.5, CDbl(ws.Cells(2, 2).Value))
             Assert.Equal("#,##0.00", ws.Cells(2, 2).Style.Numberformat.Format)
+            Assert.Equal(OfficeOpenXml.Style.ExcelHorizontalAlignment.Left, ws.Cells(2, 1).Style.HorizontalAlignment)
             Assert.Equal(OfficeOpenXml.Style.ExcelHorizontalAlignment.Right, ws.Cells(2, 2).Style.HorizontalAlignment)
+            Assert.Equal(OfficeOpenXml.Style.ExcelHorizontalAlignment.Center, ws.Cells(3, 3).Style.HorizontalAlignment)
+            Assert.Equal("dd/MM/yyyy", ws.Cells(2, 3).Style.Numberformat.Format)
+            Assert.True(ws.Cells(1, 1).Style.Font.Bold)
             Assert.Equal(New Date(2026, 3, 1), ws.Cells(2, 3).GetValue(Of Date))
             Assert.Equal(Today, ws.Cells(3, 3).GetValue(Of Date))
             Assert.Equal(2, ws.Drawings.Count)
