@@ -1,0 +1,122 @@
+Imports System.IO
+Imports System.Web.UI
+Imports System.Web.UI.HtmlControls
+
+Public Class FineUITests
+
+    ''' <summary>A page with a server form; Work runs in its Load and the startup scripts render with the form.</summary>
+    Public Class TestPage
+        Inherits Page
+        Public Shared Work As Action
+        Protected Overrides Sub OnInit(ByVal e As EventArgs)
+            MyBase.OnInit(e)
+            Controls.Add(New HtmlForm With {.ID = "form1"})
+        End Sub
+        Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+            MyBase.OnLoad(e)
+            Work.Invoke()
+        End Sub
+    End Class
+
+    ''' <summary>Runs Work inside a page of the current request (which becomes the request's handler).</summary>
+    Public Shared Sub RunPage(ByVal work As Action)
+        Dim pg As New TestPage
+        TestPage.Work = work
+        HttpContext.Current.Handler = pg
+        pg.ProcessRequest(HttpContext.Current)
+    End Sub
+
+    Public Shared Sub Messages()
+        RunPage(Sub()
+                    clsFineUI.MyMsgBox("Saved", "Record 'one' saved")
+                    clsFineUI.MyAlert("Careful", "Disk full", "next();")
+                    clsFineUI.MyConfirmation("Delete", "Sure?", "yes();", "no();")
+                    clsFineUI.MyInfoBox("Info", "Done", "home.aspx")
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MessagesRegisterScriptsOnThePage()
+        Dim body = WebHost.Run(AddressOf Messages)
+        Assert.Contains("/*Information*/ alert(""Saved\nRecord \u0027one\u0027 saved""); ", body)
+        Assert.Contains("/*Warning*/ alert(""Careful\nDisk full""); next();", body)
+        Assert.Contains("/*Question*/ if (confirm(""Delete\nSure?"")) { yes(); } else { no(); }", body)
+        Assert.Contains("window.location.href='home.aspx';", body)
+    End Sub
+
+    Public Shared Sub Navigation()
+        clsFineUI.GotoPage("frmList.aspx?id=7", False)
+        HttpContext.Current.Response.Write("q=" & clsFineUI.GetQueryValue("Name") & ";missing=" & (clsFineUI.GetQueryValue("none") Is Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub NavigationRedirectsUnderTheSiteAndReadsTheQuery()
+        Dim body = WebHost.Run(AddressOf Navigation, "name=Ann")
+        Assert.Contains("q=Ann;missing=True", body)
+        Assert.Matches("Location: (http://[^/]*)?/frmList.aspx\?id=7", WebHost.Headers)
+
+        Dim win As New FineUI.Window With {.Hidden = True}, lbl As New FineUI.Label, img As New FineUI.Image
+        Dim yes As New FineUI.Button, no As New FineUI.Button
+        clsFineUI.MessageBox(win, lbl, img, yes, no, "Delete?", "Remove the row", clsFineUI.MessageBoxIcon.AlertIcon, "Go", "Stop")
+        Assert.False(win.Hidden)
+        Assert.Equal("Delete?", win.Title)
+        Assert.Equal("Remove the row", lbl.Text)
+        Assert.Equal("~/images/alertIcon.gif", img.ImageUrl)
+        Assert.Equal("Go|Stop", yes.Text & "|" & no.Text)
+    End Sub
+
+    ''' <summary>A POST of one file field "upload" (multipart), for a request context of its own.</summary>
+    Private Class UploadRequest
+        Inherits System.Web.Hosting.SimpleWorkerRequest
+        Private ReadOnly Body As Byte()
+        Private Const Boundary As String = "XyZ123"
+        Public Sub New(ByVal clientName As String, ByVal content As String)
+            MyBase.New("run.axd", "", New StringWriter)
+            Body = Text.Encoding.UTF8.GetBytes("--" & Boundary & vbCrLf &
+                "Content-Disposition: form-data; name=""upload""; filename=""" & clientName & """" & vbCrLf &
+                "Content-Type: text/plain" & vbCrLf & vbCrLf & content & vbCrLf & "--" & Boundary & "--" & vbCrLf)
+        End Sub
+        Public Overrides Function GetHttpVerbName() As String
+            Return "POST"
+        End Function
+        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
+            If index = HeaderContentType Then Return "multipart/form-data; boundary=" & Boundary
+            If index = HeaderContentLength Then Return Body.Length.ToString
+            Return MyBase.GetKnownRequestHeader(index)
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return Body
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Function GetTotalEntityBodyLength() As Integer
+            Return Body.Length
+        End Function
+    End Class
+
+    Public Shared Sub Upload()
+        Dim outer = HttpContext.Current
+        Directory.CreateDirectory(outer.Server.MapPath("~/uploads"))
+        Dim fu As New FineUI.FileUpload With {.ID = "upload"}
+        Dim result As New Text.StringBuilder
+        HttpContext.Current = New HttpContext(New UploadRequest("C:\Users\ann\notes.txt", "hello upload"))
+        result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|" & clsFineUI.File_Data(fu) & "|")
+        HttpContext.Current = New HttpContext(New UploadRequest("..", "x"))
+        result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|")
+        HttpContext.Current = New HttpContext(New UploadRequest("empty.txt", ""))
+        result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|" & File.Exists(outer.Server.MapPath("~/uploads/empty.txt")))
+        HttpContext.Current = outer
+        outer.Response.Write(result.ToString)
+    End Sub
+
+    <Fact>
+    Public Sub UploadSavesThePostedFileUnderTheMappedFolder()
+        Dim body = WebHost.Run(AddressOf Upload)
+        Assert.Equal("/uploads/notes.txt|hello upload|||False", body)
+        Assert.Equal("hello upload", File.ReadAllText(Path.Combine(WebHost.Folder, "uploads", "notes.txt")))
+        Assert.Equal("http://h/x?y", clsFineUI.ResolveUrl("http://h/x?y"))
+        Assert.Equal("/abs", clsFineUI.ResolveUrl("/abs"))
+    End Sub
+
+End Class
