@@ -336,7 +336,7 @@ Public Class clsFineUI
                     Return FoundItem
                 End If
             Next
-            Return FoundItem
+            Return -1
         End Function
 
         Public Shared Sub AddItem(ByVal cboBox As DropDownList, ByVal nText As String, Optional ByVal nValue As String = "", Optional ByVal nSelected As Boolean = False, Optional nEnableSelect As Boolean = True)

@@ -119,4 +119,35 @@ Public Class FineUITests
         Assert.Equal("/abs", clsFineUI.ResolveUrl("/abs"))
     End Sub
 
+    <Fact>
+    Public Sub DropDownListsFillSelectAndFind()
+        Dim ddl As New FineUI.DropDownList
+        clsFineUI.ComboBox.AddItems(ddl, "Red,Green,Blue")
+        clsFineUI.ComboBox.AddItem(ddl, "Cyan", "C", True)
+        Assert.Equal("Red;Green;Blue;Cyan", String.Join(";", ddl.Items.Select(Function(i) i.Text)))
+        Assert.Equal("C", ddl.SelectedValue)
+        Assert.Equal(1, clsFineUI.DropListIndex(ddl, "GREEN"))
+        Assert.Equal(-1, clsFineUI.DropListIndex(ddl, "Pink"))
+        Assert.Equal(2, clsFineUI.ComboBox.FindItem(ddl, "blue"))
+        Assert.Equal(-1, clsFineUI.ComboBox.FindItem(ddl, "Pink"))
+
+        clsFineUI.ComboBox.AddItems(ddl, "Black", ";", False)
+        Assert.Equal(5, ddl.Items.Count)
+        clsFineUI.ComboBox.AddItems(ddl, True, "x", "y")
+        Assert.Equal("x;y", String.Join(";", ddl.Items.Select(Function(i) i.Value)))
+
+        clsFineUI.ComboBox.AddList(ddl, New List(Of String) From {"a", "b"})
+        Assert.Equal("a;b;---Select---", String.Join(";", ddl.Items.Select(Function(i) i.Text)))
+        clsFineUI.ComboBox.AddList(ddl, New List(Of String) From {"c"}, False)
+        Assert.Equal(1, ddl.Items.Count)
+        clsFineUI.ComboBox.BindToList(ddl, New List(Of String) From {"d"})
+        Assert.Equal("d;---Select---", String.Join(";", ddl.Items.Select(Function(i) i.Text)))
+        clsFineUI.ComboBox.BindToMV(ddl, "p;q")
+        Assert.Equal("p;q;---Select---", String.Join(";", ddl.Items.Select(Function(i) i.Text)))
+
+        clsFineUI.ComboBox.Clear(ddl)
+        Assert.Equal(0, ddl.Items.Count)
+        Assert.Equal(-1, clsFineUI.ComboBox.FindItem(ddl, "p"))
+    End Sub
+
 End Class
