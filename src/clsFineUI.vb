@@ -860,6 +860,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl
@@ -898,6 +899,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl
@@ -923,6 +925,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl

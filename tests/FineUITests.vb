@@ -150,4 +150,78 @@ Public Class FineUITests
         Assert.Equal(-1, clsFineUI.ComboBox.FindItem(ddl, "p"))
     End Sub
 
+    <Fact>
+    Public Sub ToolbarsCarryButtonsMenusAndFields()
+        Dim tb As New FineUI.Toolbar
+        clsFineUI.ToolBar.Clear(tb, True)
+        Assert.True(tb.IsRibbon)
+        Dim bt = clsFineUI.ToolBar.AddButton(tb, "save", "Save", FineUI.Icon.None, "save.gif", "Save it", "frmSave.aspx")
+        Assert.Equal("save.gif", bt.IconUrl)
+        Assert.False(bt.EnablePostBack)
+        Assert.Equal("window.location.href = 'frmSave.aspx'; return false", bt.OnClientClick)
+        Dim sb = clsFineUI.ToolBar.AddSplitButton(tb, "reports", "Reports", FineUI.Icon.Folder, "ignored.gif", "", "", "go();")
+        Assert.Equal(FineUI.Icon.Folder, sb.Icon)
+        Assert.Equal("", sb.IconUrl)
+        Assert.Equal("go();", sb.OnClientClick)
+        Assert.True(sb.EnablePostBack)
+
+        clsFineUI.AddSplitButtonMenus(sb, New List(Of String) From {"Jan", "Feb"}, "Sales")
+        clsFineUI.ToolBar.AddSubMenuSeparator(sb)
+        clsFineUI.ToolBar.AddSubMenu(sb, "new", "New", "frmNew.aspx")
+        Dim more = clsFineUI.ToolBar.AddSplitButtonMenuButton(sb, "more", "More", False)
+        Dim deep = clsFineUI.ToolBar.AddMenuButtonMenuButton(more, "deep", "Deep", True, FineUI.Icon.None, "", "", "deep();")
+        Dim items = sb.Menu.Items
+        Assert.Equal(5, items.Count)
+        Dim jan = CType(items(0), FineUI.MenuHyperLink)
+        Assert.Equal("menu-Jan", jan.ID)
+        Assert.Equal("frmReports.aspx?report=sales&id=Jan", jan.NavigateUrl)
+        Assert.Equal("_self", jan.Target)
+        Assert.IsType(Of FineUI.MenuSeparator)(items(2))
+        Assert.Equal("window.location.href = 'frmNew.aspx'; return false", CType(items(3), FineUI.MenuButton).OnClientClick)
+        Assert.False(more.Enabled)
+        Assert.Same(deep, more.Menu.Items(0))
+        Assert.Equal("deep();", deep.OnClientClick)
+
+        clsFineUI.ParentPath = "~/app/"
+        Try
+            Dim link = clsFineUI.ToolBar.AddButtonMenuHyperLink(bt, "h1", "Help", "help.aspx")
+            clsFineUI.AddMenuHyperLinkButtonMenus(link, New List(Of String) From {"A"}, "Docs")
+            Assert.Equal("h1", link.ID)
+            Assert.Equal("~/app/help.aspx", link.NavigateUrl)
+            Dim sub1 = CType(link.Menu.Items(0), FineUI.MenuHyperLink)
+            Assert.Equal("menu-A", sub1.ID)
+            Assert.Equal("~/app/frmReports.aspx?report=docs&id=A", sub1.NavigateUrl)
+        Finally
+            clsFineUI.ParentPath = ""
+        End Try
+
+        clsFineUI.ToolBar.AddFill(tb)
+        clsFineUI.ToolBar.AddSeparator(tb)
+        Assert.Equal("Hello", clsFineUI.ToolBar.AddText(tb, "t1", "Hello").Text)
+        Dim ddl = clsFineUI.ToolBar.AddDropDownList(tb, "ddl", "Pick", True, 120)
+        Assert.Equal(120, CInt(ddl.Width.Value))
+        Dim grp = clsFineUI.ToolBar.AddGroup(tb, "g", "Group", 2)
+        Assert.Equal(2, grp.Columns)
+        Dim txt = clsFineUI.ToolBar.AddTextBox(tb, "name", "Name", "Ann", 150, True, "", FineUI.TextMode.Password, True, "Needed")
+        Assert.Equal("Ann", txt.Text)
+        Assert.Equal(FineUI.TextMode.Password, txt.TextMode)
+        Assert.IsType(Of FineUI.Panel)(txt.Parent)
+        Dim trig = clsFineUI.ToolBar.AddTriggerBox(tb, "find", "Find")
+        Assert.Equal(FineUI.TriggerIcon.Search, trig.TriggerIcon)
+        Dim fu = clsFineUI.ToolBar.AddFileUpload(tb, "fu", "Choose", FineUI.Icon.BulletPage, "none", True, 100, True)
+        Assert.Equal(103, CInt(fu.Width.Value))
+        Assert.Equal(103, CInt(CType(fu.Parent, FineUI.Form).Width.Value))
+        Dim wfu = clsFineUI.ToolBar.Web_AddFileUpload(tb, "wfu", "Pick a file")
+        Assert.IsType(Of FineUI.ContentPanel)(wfu.Parent)
+        Dim wtx = clsFineUI.ToolBar.Web_AddTextBox(tb, "wtx", "Type", 80, WebControls.TextBoxMode.MultiLine)
+        Assert.Equal(WebControls.TextBoxMode.MultiLine, wtx.TextMode)
+        Assert.Equal(12, tb.Items.Count)
+
+        clsFineUI.ToolBarVisible(tb, False)
+        Assert.True(tb.Hidden)
+        Dim rg As New FineUI.Region With {.Hidden = True}
+        clsFineUI.RegionVisible(rg)
+        Assert.False(rg.Hidden)
+    End Sub
+
 End Class
