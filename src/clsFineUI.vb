@@ -1160,7 +1160,7 @@ Public Class clsFineUI
                 Exit Sub
             End If
             nArray = New List(Of String)(tvParent.SelectedNodeIDArray)
-            nArray.Add(NodeID)
+            nArray.Add(NodeID.ToLower)
 
             tvParent.SelectedNodeIDArray = nArray.ToArray()
 
@@ -1253,8 +1253,6 @@ Public Class clsFineUI
             For i = 0 To n1
                 BoxID = vData(i)
                 xNode = tvParent.FindNode(BoxID.ToLower)
-                System.Console.WriteLine(BoxID, TypeName(xNode))
-                System.Console.ReadLine()
                 If TypeName(xNode) <> "Nothing" Then
                     xNode.Checked = bCheck
                 End If

@@ -224,4 +224,57 @@ Public Class FineUITests
         Assert.False(rg.Hidden)
     End Sub
 
+    <Fact>
+    Public Sub TreesBuildFindEditAndCheckNodes()
+        Dim tv As New FineUI.Tree
+        clsFineUI.TreeView.Clear(tv)
+        Try
+            clsFineUI.TreeView.SetKeysToCheck("Sales;x")
+            Dim root = clsFineUI.TreeView.AddItem(tv, "Sales", "Sales", FineUI.Icon.Folder, True, True, False)
+            Assert.Equal("sales", root.NodeID)
+            Assert.True(root.Checked)
+            Dim hr = clsFineUI.TreeView.AddItem(tv, "HR", "Human", "people", "hr.aspx", False)
+            Assert.Equal("~/images/people.gif", hr.IconUrl)
+            Assert.Equal("hr.aspx", hr.NavigateUrl)
+            Assert.False(hr.Checked)
+            Dim jan = clsFineUI.TreeView.AddChildItem(tv, "SALES", "Jan", "January", "cal")
+            Assert.Equal("~/images/cal.gif", jan.IconUrl)
+            Dim w1 = clsFineUI.TreeView.AddChildItem(tv, "jan", "W1", "Week 1")
+            Assert.Equal(FineUI.Icon.BuildingKey, w1.Icon)
+            Assert.Same(w1, jan.Nodes(0))
+            Assert.Null(clsFineUI.TreeView.AddChildItem(tv, "nope", "W9", "Week 9"))
+            Dim w2 = clsFineUI.TreeView.AddChildItem(jan, "W2", "Week 2", FineUI.Icon.None, "wk")
+            Assert.Equal("~/images/wk.gif", w2.IconUrl)
+
+            Assert.True(clsFineUI.TreeView.NodeExists(tv, "W2"))
+            Assert.False(clsFineUI.TreeView.NodeExists(tv, "W9"))
+            Assert.Equal("Week 1", clsFineUI.TreeView.NodeText(tv, "W1"))
+            Assert.Equal("", clsFineUI.TreeView.NodeText(tv, "W9"))
+            Assert.True(clsFineUI.TreeView.NodeRename(tv, "W1", "First", "w1.aspx"))
+            Assert.Equal("First|w1.aspx", w1.Text & "|" & w1.NavigateUrl)
+            Assert.False(clsFineUI.TreeView.NodeRename(tv, "W9", "x"))
+            Assert.Same(jan, clsFineUI.TreeView.NodeFind(tv, "JAN"))
+            clsFineUI.TreeView.NodeExpand(tv, "Jan")
+            Assert.True(jan.Expanded)
+
+            clsFineUI.TreeView.NodeSelect(tv, "Jan")
+            clsFineUI.TreeView.NodeSelect(tv, "W9")
+            Assert.Equal({"jan"}, tv.SelectedNodeIDArray)
+
+            clsFineUI.TreeView.SetCheckIDsFromMV(tv, "HR;W1;W9")
+            Assert.Equal("sales;w1;hr", clsFineUI.TreeView.GetCheckedKeys(tv))
+            clsFineUI.TreeView.CheckChildren(tv, New FineUI.TreeCheckEventArgs(root, True))
+            Assert.Equal({"sales", "jan", "w1", "w2", "hr"}, clsFineUI.TreeView.CheckedIDs(tv))
+            clsFineUI.TreeView.CheckChildren(root.Nodes, False)
+            Assert.Equal({"sales", "hr"}, clsFineUI.TreeView.GetCheckedIDs(tv))
+
+            clsFineUI.TreeView.NodeDelete(tv, "HR")
+            Assert.False(clsFineUI.TreeView.NodeExists(tv, "hr"))
+        Finally
+            clsFineUI.TreeView.Clear(tv)
+        End Try
+        Assert.Equal(0, tv.Nodes.Count)
+        Assert.False(clsFineUI.TreeView.CheckedKeysValidate)
+    End Sub
+
 End Class
