@@ -277,4 +277,41 @@ Public Class FineUITests
         Assert.False(clsFineUI.TreeView.CheckedKeysValidate)
     End Sub
 
+    <Fact>
+    Public Sub RibbonOfTabsGroupsAndButtons()
+        Dim panel As New FineUI.RegionPanel
+        panel.Items.Add(New FineUI.Region With {.ID = "old"})
+        clsFineUI.Ribbon.ParentPanel = panel
+        clsFineUI.Ribbon.TopMenuVisible = True
+        Try
+            clsFineUI.Ribbon.Initialize()
+        Finally
+            clsFineUI.Ribbon.TopMenuVisible = False
+        End Try
+        Dim top = CType(panel.Items.Single, FineUI.Region)
+        Assert.Equal("topRegion", top.ID)
+        Assert.Equal(150, CInt(top.Height.Value))
+        Assert.Equal({"topMenu", "topTabStrip"}, top.Items.Select(Function(i) i.ID))
+
+        Dim tab = clsFineUI.Ribbon.AddTab("home", "Home", FineUI.Icon.None, "home.png", False)
+        Assert.Same(tab, clsFineUI.Ribbon.TopTabStrip.Items.Single)
+        Assert.Equal("home.png", tab.IconUrl)
+        Assert.False(tab.Enabled)
+        Dim menu = CType(tab.Items.Single, FineUI.Toolbar)
+        Assert.Equal("home_Menu", menu.ID)
+        Assert.True(menu.IsRibbon)
+
+        Dim grp = clsFineUI.Ribbon.AddGroup(tab, "edit", "Edit", 3)
+        Assert.Same(grp, menu.Items.Single)
+        Dim big = clsFineUI.Ribbon.AddButton(grp, "paste", "Paste", FineUI.ButtonSize.Large, FineUI.Icon.Folder, "", "", FineUI.IconAlign.Left, FineUI.ArrowAlign.Right, 1, "paste.aspx")
+        Assert.Equal(3, big.RowSpan)
+        Assert.Equal(FineUI.IconAlign.Top, big.IconAlign)
+        Assert.Equal("window.location.href = 'paste.aspx'; return false", big.OnClientClick)
+        Dim small = clsFineUI.Ribbon.AddButton(grp, "cut", "Cut", FineUI.ButtonSize.Default, , "cut.gif", "Cut it", , , 2, , "cut();")
+        Assert.Equal(2, small.RowSpan)
+        Assert.Equal(FineUI.IconAlign.Left, small.IconAlign)
+        Assert.Equal("cut.gif|cut();", small.IconUrl & "|" & small.OnClientClick)
+        Assert.Equal(2, grp.Items.Count)
+    End Sub
+
 End Class
