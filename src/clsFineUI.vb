@@ -1749,8 +1749,9 @@ Public Class clsFineUI
 
         Public Shared Sub Sort(ByRef grd As FineUI.Grid, ByVal e As GridSortEventArgs)
             GridName = grd
-            GridName.DataSource.Tables(0).DefaultView.Sort = String.Format("{0} {1}", e.SortField, e.SortDirection)
-            GridName.DataSource = DataSource.Tables(0).DefaultView
+            Dim dv As DataView = If(TypeOf GridName.DataSource Is DataView, GridName.DataSource, GridName.DataSource.DefaultView)
+            dv.Sort = String.Format("{0} {1}", e.SortField, e.SortDirection)
+            GridName.DataSource = dv
             GridName.DataBind()
 
         End Sub
@@ -1760,7 +1761,7 @@ Public Class clsFineUI
             ' Resolve image URL to absolute URL to display image
             ResolveGridView(grd)
             HttpContext.Current.Response.ClearContent()
-            HttpContext.Current.Response.AddHeader("content-disposition", "attachment; filename=MyExcelFile.xls")
+            HttpContext.Current.Response.AddHeader("content-disposition", "attachment; filename=" & FileName)
             ' ContentType definition required for Excel
             HttpContext.Current.Response.ContentType = "application/excel"
 
@@ -2121,7 +2122,7 @@ Public Class clsFineUI
         Public Shared Function NoOfSelectedRows(ByRef grd As FineUI.Grid)
             GridName = grd
 
-            Return GridName.SelectedRowIndexArray.Length - 1
+            Return GridName.SelectedRowIndexArray.Length
         End Function
 
         ''' <summary>
@@ -2283,7 +2284,8 @@ Public Class clsFineUI
                 Select Case BF.ColumnType
                     Case ColumnTypeEnum.TypeTemplateField,
                     ColumnTypeEnum.TypeImageTextField,
-                    ColumnTypeEnum.TypeTextImageField
+                    ColumnTypeEnum.TypeTextImageField,
+                    ColumnTypeEnum.TypeImageTextHyperLinkField
                         tplfld = New FineUI.TemplateField
                         tplfld.Width = Val(BF.Width)
                         tplfld.ColumnID = BF.ColumnID
@@ -2603,7 +2605,7 @@ Public Class clsFineUI
                 BF.DataTooltipField = TooltipField
                 BF.DataTooltipFormatString = TooltipFieldFormat
                 BF.ExpandUnusedSpace = ExpandUnusedSpace
-                BF.Sortable = True
+                BF.Sortable = bSortable
                 BF.Hidden = False
                 BF.Width = Width
                 BF.ColumnID = DataField
@@ -2688,6 +2690,7 @@ Public Class clsFineUI
                 BF.ColumnType = ColumnTypeEnum.TypeHyperLinkField
                 BF.Alignment = Alignment
                 BF.NavigateUrl = NavigateUrl
+                BF.Target = Target
                 .Add(BF)
 
             End With

@@ -314,4 +314,111 @@ Public Class FineUITests
         Assert.Equal(2, grp.Items.Count)
     End Sub
 
+    Private Shared Function People() As DataTable
+        Dim dt As New DataTable("People")
+        dt.Columns.Add("ID", GetType(Integer))
+        dt.Columns.Add("Name")
+        dt.Columns.Add("Email")
+        dt.Columns.Add("Active", GetType(Boolean))
+        dt.Columns.Add("Pic")
+        dt.Rows.Add(1, "Ann", "ann@x.org", True, "a")
+        dt.Rows.Add(2, "Bob", "bob@x.org", False, "b")
+        dt.Rows.Add(3, "Cy", "cy@x.org", True, "c")
+        Return dt
+    End Function
+
+    ''' <summary>A grid of People keyed by ID: bound, check box, e-mail, image-text-link and edit/clone/delete columns.</summary>
+    Private Shared Function PeopleGrid(ByVal Optional paging As Boolean = False) As FineUI.Grid
+        Dim grd As New FineUI.Grid With {.AllowPaging = paging}
+        clsFineUI.Grid.Clear(grd, "People", "ID")
+        clsFineUI.Grid.IsDatabasePaging = False
+        clsFineUI.Grid.PageSize = 2
+        clsFineUI.Grid.AddColumn("Name", "Name", "<{0}>")
+        clsFineUI.Grid.AddColumn("ID", "No", "#{0}", , , , , FineUI.TextAlign.Right, True)
+        clsFineUI.Grid.AddCheckBox("Active", "On")
+        clsFineUI.Grid.AddEmail("Email", "Mail")
+        clsFineUI.Grid.AddImageTextHyperLink("Pic", "Name", "Email", "Who")
+        clsFineUI.Grid.AddEditCloneDelete()
+        clsFineUI.Grid.Filter = "Active = @on"
+        clsFineUI.Grid.OrderBy = "Name"
+        clsFineUI.Grid.BuildSelectCommand()
+        clsFineUI.Grid.Update(People())
+        Return grd
+    End Function
+
+    <Fact>
+    Public Sub GridColumnsSelectCommandAndBinding()
+        Dim grd = PeopleGrid()
+        Assert.Equal("select [Name],[ID],[Active],[Email],[Pic],[Name],[Email] from [People] where Active = @on order by Name", clsFineUI.Grid.SelectCommand)
+
+        Assert.Equal({"Name", "No", "On", "Mail", "Who", "", "", ""}, clsFineUI.Grid.ColumnNames)
+        Assert.Equal("Left;Right", String.Join(";", clsFineUI.Grid.ColumnAlignment.Take(2)))
+        Assert.Equal({"BoundField", "BoundField", "CheckBoxField", "HyperLinkField", "TemplateField", "LinkButtonField", "LinkButtonField", "LinkButtonField"},
+                     grd.Columns.Select(Function(c) c.GetType.Name))
+        Assert.Equal("", grd.Columns(0).SortField)
+        Assert.Equal("ID", grd.Columns(1).SortField)
+        Assert.Equal("~/images/edit16.gif", CType(grd.Columns(5), FineUI.LinkButtonField).IconUrl)
+        Assert.Equal({"ID"}, grd.DataKeyNames)
+        Assert.Equal(3, grd.Rows.Count)
+        Assert.StartsWith("&lt;Ann&gt;|#1|True|", clsFineUI.Grid.GetRow(grd, 0, "|"))
+        Dim cells = clsFineUI.Grid.GetRowList(grd, 1, False)
+        Assert.Equal("<a href=""mailto:bob@x.org"" target=""_self"">bob@x.org</a>", cells(3))
+        Assert.Contains("src=""~/images/b.gif""", cells(4))
+        Assert.Contains("> Bob</span>", cells(4))
+        Assert.Equal(" Bob", clsFineUI.Grid.GetRowList(grd, 1)(4))
+
+        clsFineUI.Grid.Clear(grd, "My]Table")
+        clsFineUI.Grid.Top200 = True
+        clsFineUI.Grid.AddColumn("a[b]", "A")
+        clsFineUI.Grid.BuildSelectCommand()
+        Assert.Equal("select TOP 200 [a[b]]] from [My]]Table]", clsFineUI.Grid.SelectCommand)
+        clsFineUI.Grid.Clear(grd)
+    End Sub
+
+    <Fact>
+    Public Sub GridReadingSortSelectionKeysAndPages()
+        Dim grd = PeopleGrid(True)
+        Assert.Equal(2, grd.Rows.Count)
+        Assert.Equal(3, clsFineUI.Grid.RecordCount)
+        Assert.Equal(2, clsFineUI.Grid.PageCount)
+        Assert.True(clsFineUI.Grid.Checked(grd, New FineUI.GridCommandEventArgs(0, 2)))
+        Assert.False(clsFineUI.Grid.Checked(grd, New FineUI.GridCommandEventArgs(1, 2)))
+        Assert.Equal("2", clsFineUI.Grid.RowID(grd, New FineUI.GridCommandEventArgs(1, 0)))
+
+        clsFineUI.Grid.Sort(grd, New FineUI.GridSortEventArgs("Name", "DESC"))
+        Assert.Equal("&lt;Cy&gt;", clsFineUI.Grid.GetRowList(grd, 0)(0))
+        clsFineUI.Grid.Sort(grd, New FineUI.GridSortEventArgs("ID", "ASC"))
+        Assert.Equal("1", clsFineUI.Grid.RowID(grd, 0))
+
+        grd.PageIndex = 1
+        grd.DataBind()
+        grd.SelectedRowIndexArray = {0}
+        Assert.Equal(1, clsFineUI.Grid.NoOfSelectedRows(grd))
+        Assert.Equal({2}, clsFineUI.Grid.SelectedRowsIndexes(grd))
+        Assert.Equal({"2"}, clsFineUI.Grid.SelectedRowsNumbers(grd))
+        Assert.Equal({"3"}, clsFineUI.Grid.SelectedRowID(grd))
+        grd.SelectedRowIndexArray = {}
+        Assert.Equal(0, clsFineUI.Grid.NoOfSelectedRows(grd))
+        clsFineUI.Grid.Clear(grd)
+    End Sub
+
+    Public Shared Sub Export()
+        Dim grd = PeopleGrid()
+        Try
+            clsFineUI.Grid.ExportToExcel(grd, "people.xls")
+        Catch ex As Threading.ThreadAbortException
+            Threading.Thread.ResetAbort()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GridExportSendsTheTableAsAnExcelAttachment()
+        Dim body = WebHost.Run(AddressOf Export)
+        Assert.Contains("attachment; filename=people.xls", WebHost.Headers)
+        Assert.Contains("application/excel", WebHost.Headers)
+        Assert.StartsWith("<table", body)
+        Assert.Contains("<th>Mail</th>", body)
+        Assert.Contains("<td>&lt;Cy&gt;</td>", body)
+    End Sub
+
 End Class
