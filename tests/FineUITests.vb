@@ -421,4 +421,37 @@ Public Class FineUITests
         Assert.Contains("<td>&lt;Cy&gt;</td>", body)
     End Sub
 
+    Public Shared Sub MailAndPageHelpers()
+        RunPage(Sub()
+                    Dim subject = HttpContext.Current.Request.QueryString("s")
+                    clsDL.Email_Send("ann@x.org", "bob@y.org", "cy@z.org", subject, "Body line", "127.0.0.1")
+                    clsDL.Email_Send("ann@x.org", "bob@y.org", "", subject & " no cc", "x", "127.0.0.1")
+                    Dim pg = CType(HttpContext.Current.Handler, Page)
+                    clsDL.MyAlert(pg, "Say ""hi""")
+                    clsDL.MyAlert(pg, "second")
+                    HttpContext.Current.Response.Write(String.Join(",", clsDL.IsBlank(New FineUI.TextBox With {.Text = "  "}, "Name"),
+                        clsDL.IsBlank(New WebControls.TextBox With {.Text = "x"}, "City"), clsDL.IsBlank(New FineUI.Label, "Note")) & "|")
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MailGoesThroughTheSmtpServerAndPageHelpersAlert()
+        Dim subject = "Report " & Guid.NewGuid.ToString("N")
+        Dim body = WebHost.Run(AddressOf MailAndPageHelpers, "s=" & subject)
+        Assert.StartsWith("True,False,False|", body)
+        Assert.Contains("/*Warning*/ alert(""Required\nThe Name should be specified.""); ", body)
+        Assert.Contains("/*Warning*/ alert(""Email Error\nThe parameter \u0027addresses\u0027 cannot be an empty string.", body)
+        Assert.Contains("<script language=JavaScript>alert(""Say \""hi\"""");</script>", body)
+        Assert.DoesNotContain("second", body)
+
+        Dim dir = If(Environment.GetEnvironmentVariable("SELDETO_MAIL_DIR"), "/tmp/seldeto-mail")
+        Dim mails = Directory.GetFiles(Path.Combine(dir, "new")).Select(Function(f) File.ReadAllText(f)).Where(Function(t) t.Contains(subject)).ToList()
+        Assert.Equal(1, mails.Count)
+        Assert.Matches("(?m)^From: ann@x\.org\r?$", mails(0))
+        Assert.Matches("(?m)^To: bob@y\.org\r?$", mails(0))
+        Assert.Matches("(?m)^Cc: cy@z\.org\r?$", mails(0))
+        Assert.Matches("(?m)^Subject: " & subject & "\r?$", mails(0))
+        Assert.Matches("(?m)^Body line\r?$", mails(0))
+    End Sub
+
 End Class
