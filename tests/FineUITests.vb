@@ -454,4 +454,33 @@ Public Class FineUITests
         Assert.Matches("(?m)^Body line\r?$", mails(0))
     End Sub
 
+    <Fact>
+    Public Sub GridBindsFromSqlServerCompact()
+        Dim dir = Path.Combine(Path.GetTempPath(), "seldeto-ce")
+        Directory.CreateDirectory(dir)
+        Dim f = Path.Combine(dir, Guid.NewGuid.ToString("N") & ".sdf")
+        SQLCompact.UseDataFolder = False
+        Assert.True(SQLCompact.DatabaseCreate(f, "Secret1"))
+        SQLCompact.OpenConnection(f, "sa", "Secret1")
+        SQLCompact.RunQuery("CREATE TABLE [Stock] ([ID] INT NOT NULL, [Item] NVARCHAR(50) NULL, [Qty] INT NULL)")
+        SQLCompact.RunQuery("INSERT INTO [Stock] VALUES (1, 'Pen', 5)")
+        SQLCompact.RunQuery("INSERT INTO [Stock] VALUES (2, 'Ink', 0)")
+        Dim grd As New FineUI.Grid
+        clsFineUI.Grid.Clear(grd, "Stock", "ID")
+        clsFineUI.Grid.UseSQLCompact = True
+        Try
+            clsFineUI.Grid.AddColumn("ID", "No")
+            clsFineUI.Grid.AddColumn("Item", "Item")
+            clsFineUI.Grid.AddColumn("Qty", "Qty", "{0} pcs")
+            clsFineUI.Grid.Filter = "Qty > 0"
+            clsFineUI.Grid.BuildSelectCommand()
+            clsFineUI.Grid.Update()
+        Finally
+            clsFineUI.Grid.UseSQLCompact = False
+        End Try
+        Assert.Equal(1, grd.Rows.Count)
+        Assert.Equal("1|Pen|5 pcs|", clsFineUI.Grid.GetRow(grd, 0, "|"))
+        Assert.Equal("1", clsFineUI.Grid.RowID(grd, 0))
+    End Sub
+
 End Class
