@@ -483,4 +483,31 @@ Public Class FineUITests
         Assert.Equal("1", clsFineUI.Grid.RowID(grd, 0))
     End Sub
 
+    <Fact>
+    Public Sub GridBindsFromSqlServerWithParameters()
+        SQL.HostName = If(Environment.GetEnvironmentVariable("SELDETO_SQL_HOST"), "127.0.0.1,14330")
+        SQL.UserName = If(Environment.GetEnvironmentVariable("SELDETO_SQL_USER"), "sa")
+        SQL.PassWord = If(Environment.GetEnvironmentVariable("SELDETO_SQL_PASSWORD"), "Secret1")
+        SQL.IsExpress = False : SQL.TrustedConnection = False : SQL.Database = "master" : SQL.DatabaseEngine = SQL.DbEngineEnum.SQLDB
+        Try
+            SQL.RunQuery("DROP DATABASE SeldetoGrid")
+        Catch ex As SqlClient.SqlException
+        End Try
+        SQL.RunQuery("CREATE DATABASE SeldetoGrid")
+        SQL.Database = "SeldetoGrid"
+        SQL.RunQuery("CREATE TABLE Stock (ID INT PRIMARY KEY, Item NVARCHAR(50), Qty INT)")
+        SQL.RunQuery("INSERT INTO Stock VALUES (1, 'Pen', 5); INSERT INTO Stock VALUES (2, 'Ink', 0); INSERT INTO Stock VALUES (3, 'Pad', 9)")
+        Dim grd As New FineUI.Grid
+        clsFineUI.Grid.Clear(grd, "Stock", "ID")
+        clsFineUI.Grid.AddColumn("Item", "Item")
+        clsFineUI.Grid.AddColumn("ID", "No")
+        clsFineUI.Grid.Filter = "Qty >= @min"
+        clsFineUI.Grid.OrderBy = "Item DESC"
+        clsFineUI.Grid.AddParameter("min", "5")
+        clsFineUI.Grid.BuildSelectCommand()
+        clsFineUI.Grid.Update()
+        Assert.Equal({"Pen|1|", "Pad|3|"}, Enumerable.Range(0, grd.Rows.Count).Select(Function(i) clsFineUI.Grid.GetRow(grd, i, "|")))
+        Assert.Equal("3", clsFineUI.Grid.RowID(grd, 1))
+    End Sub
+
 End Class
