@@ -336,7 +336,7 @@ Public Class clsFineUI
                     Return FoundItem
                 End If
             Next
-            Return FoundItem
+            Return -1
         End Function
 
         Public Shared Sub AddItem(ByVal cboBox As DropDownList, ByVal nText As String, Optional ByVal nValue As String = "", Optional ByVal nSelected As Boolean = False, Optional nEnableSelect As Boolean = True)
@@ -860,6 +860,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl
@@ -898,6 +899,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl
@@ -923,6 +925,7 @@ Public Class clsFineUI
                 .EnableViewState = False
                 .Enabled = mEnabled
                 .Text = mText
+                .ID = mID
 
                 If mIcon = 0 Then
                     If Len(mIconURl) > 0 Then .IconUrl = mIconURl
@@ -1157,7 +1160,7 @@ Public Class clsFineUI
                 Exit Sub
             End If
             nArray = New List(Of String)(tvParent.SelectedNodeIDArray)
-            nArray.Add(NodeID)
+            nArray.Add(NodeID.ToLower)
 
             tvParent.SelectedNodeIDArray = nArray.ToArray()
 
@@ -1250,8 +1253,6 @@ Public Class clsFineUI
             For i = 0 To n1
                 BoxID = vData(i)
                 xNode = tvParent.FindNode(BoxID.ToLower)
-                System.Console.WriteLine(BoxID, TypeName(xNode))
-                System.Console.ReadLine()
                 If TypeName(xNode) <> "Nothing" Then
                     xNode.Checked = bCheck
                 End If
@@ -1748,8 +1749,9 @@ Public Class clsFineUI
 
         Public Shared Sub Sort(ByRef grd As FineUI.Grid, ByVal e As GridSortEventArgs)
             GridName = grd
-            GridName.DataSource.Tables(0).DefaultView.Sort = String.Format("{0} {1}", e.SortField, e.SortDirection)
-            GridName.DataSource = DataSource.Tables(0).DefaultView
+            Dim dv As DataView = If(TypeOf GridName.DataSource Is DataView, GridName.DataSource, GridName.DataSource.DefaultView)
+            dv.Sort = String.Format("{0} {1}", e.SortField, e.SortDirection)
+            GridName.DataSource = dv
             GridName.DataBind()
 
         End Sub
@@ -1759,7 +1761,7 @@ Public Class clsFineUI
             ' Resolve image URL to absolute URL to display image
             ResolveGridView(grd)
             HttpContext.Current.Response.ClearContent()
-            HttpContext.Current.Response.AddHeader("content-disposition", "attachment; filename=MyExcelFile.xls")
+            HttpContext.Current.Response.AddHeader("content-disposition", "attachment; filename=" & FileName)
             ' ContentType definition required for Excel
             HttpContext.Current.Response.ContentType = "application/excel"
 
@@ -2120,7 +2122,7 @@ Public Class clsFineUI
         Public Shared Function NoOfSelectedRows(ByRef grd As FineUI.Grid)
             GridName = grd
 
-            Return GridName.SelectedRowIndexArray.Length - 1
+            Return GridName.SelectedRowIndexArray.Length
         End Function
 
         ''' <summary>
@@ -2282,7 +2284,8 @@ Public Class clsFineUI
                 Select Case BF.ColumnType
                     Case ColumnTypeEnum.TypeTemplateField,
                     ColumnTypeEnum.TypeImageTextField,
-                    ColumnTypeEnum.TypeTextImageField
+                    ColumnTypeEnum.TypeTextImageField,
+                    ColumnTypeEnum.TypeImageTextHyperLinkField
                         tplfld = New FineUI.TemplateField
                         tplfld.Width = Val(BF.Width)
                         tplfld.ColumnID = BF.ColumnID
@@ -2602,7 +2605,7 @@ Public Class clsFineUI
                 BF.DataTooltipField = TooltipField
                 BF.DataTooltipFormatString = TooltipFieldFormat
                 BF.ExpandUnusedSpace = ExpandUnusedSpace
-                BF.Sortable = True
+                BF.Sortable = bSortable
                 BF.Hidden = False
                 BF.Width = Width
                 BF.ColumnID = DataField
@@ -2687,6 +2690,7 @@ Public Class clsFineUI
                 BF.ColumnType = ColumnTypeEnum.TypeHyperLinkField
                 BF.Alignment = Alignment
                 BF.NavigateUrl = NavigateUrl
+                BF.Target = Target
                 .Add(BF)
 
             End With
