@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' File name and file helpers on physical paths.
 ''' </summary>
@@ -34,24 +32,24 @@ Public Class Files
     ''' The name without the characters that a file name cannot hold.
     ''' </summary>
     Public Shared Function File_CleanName(ByVal sName As String) As String
-        For Each c As Char In "\/:*?""<>|" & New String(Path.GetInvalidFileNameChars)
+        For Each c As Char In "\/:*?""<>|" & New String(IO.Path.GetInvalidFileNameChars)
             sName = Replace(sName, c, "")
         Next
         Return sName
     End Function
 
     Public Shared Sub File_Delete(ByVal sFile As String)
-        If File.Exists(sFile) Then File.Delete(sFile)
+        If IO.File.Exists(sFile) Then IO.File.Delete(sFile)
     End Sub
 
     Public Shared Function File_Exists(ByVal sFile As String) As Boolean
-        Return File.Exists(sFile)
+        Return IO.File.Exists(sFile)
     End Function
 
     ''' <summary>
     ''' Appends sText to the file (made when missing), with a line end when bNewLine.
     ''' </summary>
     Public Shared Sub File_Update(ByVal sFile As String, ByVal sText As String, Optional ByVal bNewLine As Boolean = False)
-        File.AppendAllText(sFile, sText & IIf(bNewLine, vbCrLf, ""))
+        IO.File.AppendAllText(sFile, sText & IIf(bNewLine, vbCrLf, ""))
     End Sub
 End Class

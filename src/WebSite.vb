@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' File helpers on the web site's paths: "~/..." maps through the current request, a physical
 ''' path stays as it is.
@@ -19,7 +17,7 @@ Public Class WebSite
     End Sub
 
     Public Shared Sub File_Copy(ByVal sSource As String, ByVal sTarget As String, Optional ByVal bOverWrite As Boolean = True)
-        File.Copy(MapPath(sSource), MapPath(sTarget), bOverWrite)
+        IO.File.Copy(MapPath(sSource), MapPath(sTarget), bOverWrite)
     End Sub
 
     Public Shared Sub File_Update(ByVal sPath As String, ByVal sText As String)
