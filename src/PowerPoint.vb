@@ -147,8 +147,18 @@ Public Class PowerPoint
 
         Dim barchart As Drawing.Charts.BarChart = chartSpace.Descendants(Of Drawing.Charts.BarChart)().FirstOrDefault
         ' Only the first bar chart in the chart is touched, and every one of its series is
-        ' removed.
+        ' replaced.
         barchart.RemoveAllChildren(Of Drawing.Charts.BarChartSeries)()
+        ' One series titled CategoryTitle holds the names and numbers given to AddChartValues.
+        Dim names As New Drawing.Charts.StringLiteral(New Drawing.Charts.PointCount With {.Val = CUInt(data.Count)})
+        Dim numbers As New Drawing.Charts.NumberLiteral(New Drawing.Charts.PointCount With {.Val = CUInt(data.Count)})
+        For Each item As KeyValuePair(Of String, Double) In data
+            names.Append(New Drawing.Charts.StringPoint(New Drawing.Charts.NumericValue(item.Key)) With {.Index = CUInt(seriesProcessed.Count)})
+            numbers.Append(New Drawing.Charts.NumericPoint(New Drawing.Charts.NumericValue(item.Value.ToString(Globalization.CultureInfo.InvariantCulture))) With {.Index = CUInt(seriesProcessed.Count)})
+            seriesProcessed.Add(seriesProcessed.Count)
+        Next
+        barchart.AddChild(New Drawing.Charts.BarChartSeries(New Drawing.Charts.Index With {.Val = 0UI}, New Drawing.Charts.Order With {.Val = 0UI},
+            New Drawing.Charts.SeriesText(New Drawing.Charts.NumericValue(CategoryTitle)), New Drawing.Charts.CategoryAxisData(names), New Drawing.Charts.Values(numbers)))
 
         ' The change only exists in memory until the chart part is saved back.
         chartSpace.Save()

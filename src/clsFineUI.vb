@@ -1378,7 +1378,7 @@ Public Class clsFineUI
             Dim nNode As New TreeNode()
             nNode = treeV.FindNode(ID.ToLower)
             If TypeName(nNode) = "Nothing" Then Exit Sub
-            treeV.Nodes.Remove(nNode)
+            If nNode.ParentNode Is Nothing Then treeV.Nodes.Remove(nNode) Else nNode.ParentNode.Nodes.Remove(nNode)
         End Sub
 
         Public Shared Function NodeRename(ByVal treeV As Tree, ByVal ID As String, ByVal Text As String) As Boolean
@@ -2431,6 +2431,12 @@ Public Class clsFineUI
 
 
             Scmd = SQLCompact.OpenCommand(SelectCommand)
+            p = Parameters.Count - 1
+            For i = 0 To p
+                strData = Parameters.Item(i).ParameterName
+                strParm = Parameters.Item(i).ParameterValue
+                Scmd.Parameters.AddWithValue("@" & strData, strParm)
+            Next
 
             Scmd.ExecuteNonQuery()
 

@@ -877,16 +877,19 @@ Public Class clsOfficeRibbon
             Case ButtonSizeEnum.Large
                 Dim p As OfficeWebUI.Ribbon.LargeItem
                 p = AddLargeItem(ButtonID, ButtonText, ButtonImage, ButtonMore, ButtonToolTip, ButtonNavigateTo, ButtonClickEvent)
+                b.Items.Add(p)
 
             Case ButtonSizeEnum.Medium
                 'Medium 
                 Dim p As OfficeWebUI.Ribbon.MediumItem
                 p = AddMediumItem(ButtonID, ButtonText, ButtonImage, ButtonMore, ButtonToolTip, ButtonNavigateTo, ButtonClickEvent)
+                b.Items.Add(p)
 
 
             Case ButtonSizeEnum.Small
                 Dim p As OfficeWebUI.Ribbon.SmallItem
                 p = AddSmallItem(ButtonID, ButtonText, ButtonImage, ButtonMore, ButtonToolTip, ButtonNavigateTo, ButtonClickEvent)
+                b.Items.Add(p)
 
 
 

@@ -340,6 +340,8 @@ Public Class ExcelTests
             Dim names = doc.WorkbookPart.Workbook.DefinedNames.Cast(Of DocumentFormat.OpenXml.Spreadsheet.DefinedName).ToDictionary(Function(n) n.Name.Value, Function(n) n.Text)
             Assert.Equal("Sheet1!$A$1:$C$10", names("Block"))
             Assert.Equal("Sheet1!$B$2", names("One"))
+            ' Comments without an author still name one, as the schema requires.
+            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(doc))
         End Using
         x.RemoveBackgroupPicture()
         Using p = Saved(x)
@@ -452,6 +454,7 @@ Public Class ExcelTests
     <InlineData(MyExcel.ChartTypeEnum.WireframeSurface3D, "surface3DChart")>
     <InlineData(MyExcel.ChartTypeEnum.Bubble3D, "bubbleChart")>
     <InlineData(MyExcel.ChartTypeEnum.Column3D, "bar3DChart col")>
+    <InlineData(MyExcel.ChartTypeEnum.StackedCylinderMax, "bar3DChart col")>
     <InlineData(MyExcel.ChartTypeEnum.StackedLineWithMarkersMax, "lineChart")>
     <InlineData(MyExcel.ChartTypeEnum.Line3D, "line3DChart")>
     <InlineData(MyExcel.ChartTypeEnum.Stock, "barChart col")>
@@ -464,6 +467,8 @@ Public Class ExcelTests
         Dim group = ChartOf(x.FileName).GetFirstChild(Of C.Chart)().PlotArea.ChildElements(1)
         Dim dir = group.GetFirstChild(Of C.BarDirection)()
         Assert.Equal(expected, (group.LocalName & " " & If(dir Is Nothing, "", dir.Val.ToString().ToLower())).Trim())
+        ' The types whose names end in Max are 100% stacked.
+        If type.ToString().Contains("Max") Then Assert.Contains("grouping val=""percentStacked""", group.OuterXml)
         Using doc = SpreadsheetDocument.Open(x.FileName, False)
             Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(doc))
         End Using

@@ -263,6 +263,9 @@ Public Class FineUITests
 
             clsFineUI.TreeView.NodeDelete(tv, "HR")
             Assert.False(clsFineUI.TreeView.NodeExists(tv, "hr"))
+            clsFineUI.TreeView.NodeDelete(tv, "W1")
+            Assert.False(clsFineUI.TreeView.NodeExists(tv, "w1"))
+            Assert.Same(w2, jan.Nodes.Single())
         Finally
             clsFineUI.TreeView.Clear(tv)
         End Try
@@ -456,6 +459,7 @@ Public Class FineUITests
         SQLCompact.RunQuery("CREATE TABLE [Stock] ([ID] INT NOT NULL, [Item] NVARCHAR(50) NULL, [Qty] INT NULL)")
         SQLCompact.RunQuery("INSERT INTO [Stock] VALUES (1, 'Pen', 5)")
         SQLCompact.RunQuery("INSERT INTO [Stock] VALUES (2, 'Ink', 0)")
+        SQLCompact.RunQuery("INSERT INTO [Stock] VALUES (3, 'Pad', 2)")
         Dim grd As New FineUI.Grid
         clsFineUI.Grid.Clear(grd, "Stock", "ID")
         clsFineUI.Grid.UseSQLCompact = True
@@ -463,7 +467,8 @@ Public Class FineUITests
             clsFineUI.Grid.AddColumn("ID", "No")
             clsFineUI.Grid.AddColumn("Item", "Item")
             clsFineUI.Grid.AddColumn("Qty", "Qty", "{0} pcs")
-            clsFineUI.Grid.Filter = "Qty > 0"
+            clsFineUI.Grid.Filter = "Qty >= @min"
+            clsFineUI.Grid.AddParameter("min", "3")
             clsFineUI.Grid.BuildSelectCommand()
             clsFineUI.Grid.Update()
         Finally

@@ -83,6 +83,11 @@ Public Class OfficeRibbonTests
         Assert.Equal(3, CountOf(html, "</OfficeWebUI:RibbonGroup>"))
         Assert.Equal(CountOf(html, "<Content>"), CountOf(html, "</Content>"))
         Assert.EndsWith("</Contexts>" & vbCrLf & "</OfficeWebUI:OfficeRibbon>", html)
+        ' A large drop-down button holds its menu items in the live ribbon.
+        r.AddButton("grpStyle", "btnShare", "Share", ButtonMore:=True, ButtonSize:=Size.Large)
+        r.AddButtonMenu("mnuPdf", "btnShare", "PDF")
+        r.AddButtonMenu("mnuXls", "btnShare", "Excel")
+        Assert.Matches("<div id=""ribbon_btnShare""[^>]*>\s*Share<span id=""ribbon_mnuPdf"".*?>PDF</span><span id=""ribbon_mnuXls"".*?>Excel</span>\s*</div>", r.RibbonHTML)
     End Sub
 
     Private Shared Function CountOf(ByVal text As String, ByVal part As String) As Integer

@@ -41,7 +41,7 @@ Public Class PowerPointTests
                     Next
                     bars.Append(New C.AxisId() With {.Val = 1UI}, New C.AxisId() With {.Val = 2UI})
                     cp.ChartSpace = New C.ChartSpace(New C.Chart(New C.PlotArea(New C.Layout(), bars,
-                        New C.LineChart(New C.Grouping() With {.Val = C.GroupingValues.Standard}, New C.LineChartSeries(New C.Index() With {.Val = 2UI}, New C.Order() With {.Val = 2UI})))))
+                        New C.LineChart(New C.Grouping() With {.Val = C.GroupingValues.Standard}, New C.LineChartSeries(New C.Index() With {.Val = 2UI}, New C.Order() With {.Val = 2UI}), New C.AxisId() With {.Val = 1UI}, New C.AxisId() With {.Val = 2UI}))))
                 End If
                 pp.Presentation.SlideIdList.Append(New P.SlideId() With {.Id = CUInt(256 + i), .RelationshipId = "rIdS" & i})
             Next
@@ -73,15 +73,21 @@ Public Class PowerPointTests
     End Sub
 
     <Fact>
-    Public Sub ProcessChartRemovesTheBarSeriesOfSlide1sChart()
+    Public Sub ProcessChartPutsTheValuesInSlide1sBarChart()
         Dim ppt As New PowerPoint With {.FileName = MakeDeck("chart.pptx", True, {"Sales"}, {"Notes"})}
         ppt.AddChartValues("North", 3)
+        ppt.AddChartValues("South", 5)
+        ppt.AddChartValues("East", 7.5)
         ppt.ProcessChart("Region")
         Using doc As PresentationDocument = PresentationDocument.Open(ppt.FileName, False)
-            Dim space As C.ChartSpace = doc.PresentationPart.SlideParts.First().ChartParts.First().ChartSpace
-            Assert.Empty(space.Descendants(Of C.BarChartSeries)())
+            Dim part As ChartPart = doc.PresentationPart.SlideParts.First().ChartParts.First()
+            Dim space As C.ChartSpace = part.ChartSpace
+            Dim series As C.BarChartSeries = space.Descendants(Of C.BarChartSeries)().Single()
+            Assert.Equal("Region", series.SeriesText.InnerText)
+            Assert.Equal({"North", "South", "East"}, series.Descendants(Of C.StringPoint)().Select(Function(p) p.InnerText))
+            Assert.Equal({"3", "5", "7.5"}, series.Elements(Of C.Values)().Single().Descendants(Of C.NumericPoint)().Select(Function(p) p.InnerText))
             Assert.Single(space.Descendants(Of C.LineChartSeries)())
-            Assert.Equal(2, space.Descendants(Of C.BarChart)().Single().Elements(Of C.AxisId)().Count())
+            Assert.Empty(New DocumentFormat.OpenXml.Validation.OpenXmlValidator().Validate(part))
         End Using
         ' Slide 1 without a chart.
         Dim plain As New PowerPoint With {.FileName = MakeDeck("plain.pptx", False, {"Sales"})}

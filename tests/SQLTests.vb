@@ -21,9 +21,8 @@ Public Class SQLTests
         End Try
         SQL.RunQuery("CREATE DATABASE " & Db)
         UseDb(Db)
-        SQL.RunQuery("CREATE TABLE Users (UserID INT IDENTITY(1,1) PRIMARY KEY, UserName NVARCHAR(50), UserFullName NVARCHAR(100), UserActive INT, UserLastLogin DATETIME, UserPasswordExpiry DATETIME)")
-        SQL.RunQuery("CREATE TABLE Permissions (UserFullName NVARCHAR(100), UserProject INT, UserType NVARCHAR(20), UserModule NVARCHAR(50))")
-        SQL.RunQuery("CREATE TABLE Param (TableName NVARCHAR(50), Sequence INT)")
+        ' Users, Permissions and Param as the library ships them.
+        SQL.RunQuery(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tables.sql")))
         For Each t In {"Sales", "SalesCopy"}
             SQL.RunQuery("CREATE TABLE " & t & " (ID INT NOT NULL PRIMARY KEY, Region NVARCHAR(20), Rep NVARCHAR(20), Month NVARCHAR(10), Amount FLOAT, SaleDate DATETIME)")
         Next
@@ -255,7 +254,7 @@ Public Class SQLTests
     <Fact>
     Public Sub UsersAreVerifiedPermittedActivatedAndReset()
         SQL.RunQuery("DELETE FROM Users; DELETE FROM Permissions")
-        SQL.RunQuery("INSERT INTO Users (UserName, UserFullName, UserActive, UserLastLogin) VALUES ('ann', 'Ann O''Neil', 1, '2020-01-01')")
+        SQL.RunQuery("INSERT INTO Users (UserName, UserActive, UserLastLogin) VALUES ('ann', 1, '2020-01-01')")
         SQL.RunQuery("INSERT INTO Permissions VALUES ('Ann O''Neil', 7, 'folder', 'Sales'); INSERT INTO Permissions VALUES ('Ann O''Neil', 7, 'module', 'Stock');" &
                      "INSERT INTO Permissions VALUES ('Ann O''Neil', 8, 'folder', 'Admin'); INSERT INTO Permissions VALUES ('Bo', 7, 'folder', 'Sales')")
 

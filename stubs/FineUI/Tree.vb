@@ -1,5 +1,5 @@
 ' Stand-in for FineUI's tree control (FineUI.Tree, TreeNode, TreeNodeCollection, TreeCheckEventArgs):
-' nodes held in memory; FindNode searches the whole tree by node id.
+' nodes held in memory, each knowing its parent node; FindNode searches the whole tree by node id.
 Imports System.Collections.ObjectModel
 
 Namespace FineUI
@@ -20,11 +20,21 @@ Namespace FineUI
         Public Property EnableCheckBox As Boolean
         Public Property CommandName As String = ""
         Public Property CommandArgument As String = ""
-        Public ReadOnly Property Nodes As New TreeNodeCollection
+        Public ReadOnly Property Nodes As New TreeNodeCollection(Me)
+        ''' <summary>The node whose Nodes holds this one; Nothing at the top level.</summary>
+        Public Property ParentNode As TreeNode
     End Class
 
     Public Class TreeNodeCollection
         Inherits Collection(Of TreeNode)
+        Private ReadOnly Owner As TreeNode
+        Public Sub New(Optional ByVal owner As TreeNode = Nothing)
+            Me.Owner = owner
+        End Sub
+        Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As TreeNode)
+            item.ParentNode = Owner
+            MyBase.InsertItem(index, item)
+        End Sub
     End Class
 
     Public Class TreeCheckEventArgs

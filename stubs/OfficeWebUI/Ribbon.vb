@@ -1,6 +1,7 @@
 ' Stand-in for OfficeWebUI.Ribbon: the parts of an OfficeWebUI ribbon (application menu, backstage
 ' pages, contexts, tabs, groups, zones, galleries and items) as Web Forms controls holding what the
-' caller sets. Nesting: context > tab > group > zone > content (items, galleries, other controls).
+' caller sets. Nesting: context > tab > group > zone > content (items, galleries, other controls);
+' a large drop-down button holds its menu items.
 Imports System.Web.UI
 
 Namespace OfficeWebUI.Ribbon
@@ -126,8 +127,15 @@ Namespace OfficeWebUI.Ribbon
         Inherits OfficeItem
     End Class
 
+    ''' <summary>A large button with a menu: the items placed under it render inside it.</summary>
     Public Class LargeItemDropDown
-        Inherits OfficeItem
+        Inherits LargeItem
+
+        Public ReadOnly Property Items As New List(Of Control)
+
+        Friend Overrides Function Children() As IEnumerable(Of Control)
+            Return Items
+        End Function
     End Class
 
     Public Class MediumItemDropDown

@@ -1,6 +1,6 @@
-' Part of the SpreadsheetLight stand-in: what EPPlus 4.5 has no members for (hidden title, rotated
-' axis text, data labels of each series, colours of series and of single data points) is written into the
-' chart's XML directly.
+' Part of the SpreadsheetLight stand-in: what EPPlus 4.5 has no members for or writes wrongly (hidden title,
+' the grouping of two 100% stacked types, rotated axis text, data labels of each series, colours of series
+' and of single data points) is written into the chart's XML directly.
 Imports System.Xml
 Imports OfficeOpenXml.Drawing.Chart
 Imports SpreadsheetLight.Charts
@@ -32,6 +32,11 @@ Namespace SpreadsheetLight
             If group IsNot Nothing Then
                 Dim grouping = DirectCast(group.SelectSingleNode("c:grouping", ns), XmlElement)
                 If chart.ChartType = eChartType.Column3D Then grouping.SetAttribute("val", "standard")
+                ' EPPlus writes these two 100% stacked types as "standard" and without a grouping.
+                If chart.ChartType = eChartType.CylinderColStacked100 OrElse chart.ChartType = eChartType.AreaStacked1003D Then
+                    If grouping Is Nothing Then grouping = DirectCast(group.PrependChild(x.CreateElement("c", "grouping", C)), XmlElement)
+                    grouping.SetAttribute("val", "percentStacked")
+                End If
                 Dim ids = group.SelectNodes("c:axId", ns)
                 If ids.Count = 2 AndAlso (grouping Is Nothing OrElse grouping.GetAttribute("val") = "standard") Then
                     Dim newId = (CLng(DirectCast(ids(1), XmlElement).GetAttribute("val")) + 1).ToString()

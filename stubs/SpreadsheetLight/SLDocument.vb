@@ -546,6 +546,8 @@ Namespace SpreadsheetLight
             If old IsNot Nothing Then Sheet.Comments.Remove(old)
             Dim runs = comment.Text.Runs
             Dim cm = Sheet.Comments.Add(Sheet.Cells(row, col), If(runs.Count = 0, "", runs(0).Key), comment.Author)
+            ' EPPlus leaves out the authorId of an empty author; setting it gives the empty author an entry.
+            cm.Author = comment.Author
             For k As Integer = 0 To runs.Count - 1
                 Dim run = runs(k)
                 Dim rt = If(k = 0, cm.RichText(0), cm.RichText.Add(run.Key))
