@@ -123,8 +123,8 @@ Public Class MyChart
     ''' <summary>
     ''' The name is cleaned and ".png" is appended. With ParentFolder "Reports", the file is mapped
     ''' from "Reports/Charts/name.png". With no ParentFolder, it is mapped from "Charts/name.png"
-    ''' relative to the current request, and SavedTo becomes "/Charts/name.png". Any failure is
-    ''' swallowed.
+    ''' relative to the current request, and SavedTo becomes "Charts/name.png". Any failure is
+    ''' swallowed and leaves SavedTo empty.
     ''' </summary>
     Public Sub Save(ByVal FileName As String)
 
@@ -132,15 +132,14 @@ Public Class MyChart
             Dim sPath As String = ""
             If Len(ParentFolder) > 0 Then
                 sPath = System.Web.HttpContext.Current.Server.MapPath(ParentFolder & "/Charts/" & Files.File_CleanName(FileName) & ".png")
-                ' SavedTo is assigned before SaveImage runs, so it holds this path even if the
-                ' write then fails.
                 SavedTo = ParentFolder & "/Charts/" & Files.File_CleanName(FileName) & ".png"
             Else
                 sPath = System.Web.HttpContext.Current.Server.MapPath("Charts/" & Files.File_CleanName(FileName) & ".png")
-                SavedTo = "/Charts/" & Files.File_CleanName(FileName) & ".png"
+                SavedTo = "Charts/" & Files.File_CleanName(FileName) & ".png"
             End If
             Chart1.SaveImage(sPath, ChartImageFormat.Png)
         Catch ex As Exception
+            SavedTo = ""
 
         End Try
 
@@ -629,6 +628,7 @@ Public Class MyChart
         End Get
         Set(ByVal value As Boolean)
             _plain = value
+            If Not value Then Exit Property
             BorderWidth = 0
             BorderSkinStyle = DataVisualization.Charting.BorderSkinStyle.None
             Enable3D = False

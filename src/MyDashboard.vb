@@ -248,8 +248,7 @@ Public Class MyDashboard
                 ' This strips the wrapper from the format: "{0:#,##0}" becomes "#,##0", and "{0}"
                 ' becomes "0".
                 ColFormat = ColFmts(i).Replace("{", "").Replace("}", "").Replace("0:", "")
-                ' For any other alignment, such as None, cellAlign keeps the value set for the
-                ' previous column.
+                ' Any other alignment, such as None, gives General.
                 Select Case Align.ToLower
                     Case "left"
                         cellAlign = HorizontalAlignmentValues.Left
@@ -257,6 +256,8 @@ Public Class MyDashboard
                         cellAlign = HorizontalAlignmentValues.Right
                     Case "center"
                         cellAlign = HorizontalAlignmentValues.Center
+                    Case Else
+                        cellAlign = HorizontalAlignmentValues.General
                 End Select
                 .SetColumnFormatAlignment(i + 1, ColFormat, cellAlign)
                 .AddRow(1, i + 1, MyExcel.ValueTypes.Strings, True, System.Drawing.Color.LightBlue, cellAlign, ColumnName)

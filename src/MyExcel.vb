@@ -2270,11 +2270,13 @@ Public Class MyExcel
 #Region "SAVING"
     Public Sub Save()
         If Me.IsOpen Then
-            ' Deletes OriginalFile first and then writes FileName. These are the name as given and
-            ' its WebSite.MapPath form, both set by CreateWorkBook, OpenWorkBook or
+            ' Writes FileName & ".tmp", then deletes OriginalFile and puts the new file in its
+            ' place, so a failed write leaves the old file. These are the name as given and its
+            ' WebSite.MapPath form, both set by CreateWorkBook, OpenWorkBook or
             ' OpenWorkBookFromTemplate.
+            Me.Document.SaveAs(Me.FileName & ".tmp")
             WebSite.File_Delete(Me.OriginalFile)
-            Me.Document.SaveAs(Me.FileName)
+            IO.File.Move(Me.FileName & ".tmp", Me.FileName)
         Else
             Throw New Exception("The Excel file should be opened.")
         End If
@@ -2283,11 +2285,13 @@ Public Class MyExcel
     Public Sub SaveAs(strFileName As String)
         If Me.IsOpen Then
             ' strFileName is used as given, without WebSite.MapPath, and becomes FileName and
-            ' OriginalFile for later Save calls. The file it replaces is deleted first.
+            ' OriginalFile for later Save calls. The file it replaces is deleted once the new one
+            ' is written.
             Me.FileName = strFileName
             Me.OriginalFile = strFileName
+            Me.Document.SaveAs(strFileName & ".tmp")
             WebSite.File_Delete(strFileName)
-            Me.Document.SaveAs(strFileName)
+            IO.File.Move(strFileName & ".tmp", strFileName)
         Else
             Throw New Exception("The Excel file should be opened.")
         End If

@@ -33,11 +33,14 @@ Public Class PowerPoint
             PowerPoint1.Visible = MsoTriState.msoFalse
         Catch ex As Exception
         End Try
-        PowerPoint1.Presentations.Open(FileName.Replace("~/", ""), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
-        ' The PDF path comes from swapping the extension, e.g. deck.pptx becomes deck.pdf.
-        PowerPoint1.ActivePresentation.SaveAs(FileName.Replace(".pptx", ".pdf"), Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsPDF, MsoTriState.msoTriStateMixed)
+        Try
+            PowerPoint1.Presentations.Open(FileName.Replace("~/", ""), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            ' The PDF path comes from swapping the extension, e.g. deck.pptx becomes deck.pdf.
+            PowerPoint1.ActivePresentation.SaveAs(FileName.Replace("~/", "").Replace(".pptx", ".pdf"), Microsoft.Office.Interop.PowerPoint.PpSaveAsFileType.ppSaveAsPDF, MsoTriState.msoTriStateMixed)
 
-        PowerPoint1.Quit()
+        Finally
+            PowerPoint1.Quit()
+        End Try
         While (PowerPoint1 IsNot Nothing)
             PowerPoint1 = Nothing
         End While
@@ -60,13 +63,14 @@ Public Class PowerPoint
 
         Dim PDFfile As String = ""
         Dim ImageNaam As String = ""
-        PDFfile = FileName.Replace(".pptx", ".pdf")
+        PDFfile = FileName.Replace("~/", "").Replace(".pptx", ".pdf")
         ' For example, deck.pptx gives deck.pdf and then deck.png. The PDF must already exist
         ' unless bSaveAsPDF is set.
         ImageNaam = PDFfile.Replace(".pdf", ".png")
         Dim PdfDocument As Pdf2Image = New Pdf2Image(PDFfile)
         Dim Pg1 As Bitmap = PdfDocument.GetImage(PageToConvert)
         Pg1.Save(ImageNaam)
+        Pg1.Dispose()
         Return ImageNaam
     End Function
 
@@ -78,37 +82,40 @@ Public Class PowerPoint
             PowerPoint1.Visible = MsoTriState.msoFalse
         Catch ex As Exception
         End Try
-        PowerPoint1.Presentations.Open(FileName.Replace("~/", ""), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+        Try
+            PowerPoint1.Presentations.Open(FileName.Replace("~/", ""), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
 
-        ' Any endSlide below 1, including the default -1, means up to the last slide.
-        If (endSlide < 1) Then
-            endSlide = PowerPoint1.ActivePresentation.Slides.Count
-        End If
+            ' Any endSlide below 1, including the default -1, means up to the last slide.
+            If (endSlide < 1) Then
+                endSlide = PowerPoint1.ActivePresentation.Slides.Count
+            End If
 
-        If (startSlide < 1) Then
-            startSlide = 1
-        End If
+            If (startSlide < 1) Then
+                startSlide = 1
+            End If
 
-        If (endSlide > PowerPoint1.ActivePresentation.Slides.Count) Then
-            endSlide = PowerPoint1.ActivePresentation.Slides.Count
-        End If
+            If (endSlide > PowerPoint1.ActivePresentation.Slides.Count) Then
+                endSlide = PowerPoint1.ActivePresentation.Slides.Count
+            End If
 
-        ' The array size is the upper bound, giving endSlide - startSlide + 1 elements. For
-        ' example, slides 2 to 5 give SlideArray(3), holding 2, 3, 4 and 5.
-        Dim SlideArray(endSlide - startSlide) As Integer
+            ' The array size is the upper bound, giving endSlide - startSlide + 1 elements. For
+            ' example, slides 2 to 5 give SlideArray(3), holding 2, 3, 4 and 5.
+            Dim SlideArray(endSlide - startSlide) As Integer
 
-        Dim Qt As Integer = 0
-        For i As Integer = startSlide To endSlide
-            SlideArray(Qt) = i
-            Qt = Qt + 1
-        Next
+            Dim Qt As Integer = 0
+            For i As Integer = startSlide To endSlide
+                SlideArray(Qt) = i
+                Qt = Qt + 1
+            Next
 
-        Dim sr As Microsoft.Office.Interop.PowerPoint.SlideRange = Nothing
-        sr = PowerPoint1.ActivePresentation.Slides.Range(SlideArray)
-        sr.PublishSlides(libraryUrl, OverWrite, False)
+            Dim sr As Microsoft.Office.Interop.PowerPoint.SlideRange = Nothing
+            sr = PowerPoint1.ActivePresentation.Slides.Range(SlideArray)
+            sr.PublishSlides(libraryUrl, OverWrite, False)
 
-        ' Quit PowerPoint and release the COM object.
-        PowerPoint1.Quit()
+        Finally
+            ' Quit PowerPoint and release the COM object.
+            PowerPoint1.Quit()
+        End Try
         While (PowerPoint1 IsNot Nothing)
             PowerPoint1 = Nothing
         End While
@@ -220,11 +227,11 @@ Public Class PowerPoint
         If (slidePart.Slide IsNot Nothing) Then
             For Each paragraph As Drawing.Paragraph In slidePart.Slide.Descendants(Of Drawing.Paragraph)()
                 For Each text As Drawing.Text In paragraph.Descendants(Of Drawing.Text)()
-                    ' The match ignores case, but a hit replaces the whole text run, not just the
-                    ' placeholder. Only the first matching run in each paragraph is changed.
+                    ' The match ignores case, and a hit replaces the placeholder within the text
+                    ' run. Only the first matching run in each paragraph is changed.
                     textWritten = InStr(1, text.Text.ToLower, placeHolder.ToLower)
                     If textWritten > 0 Then
-                        text.Text = Value
+                        text.Text = Replace(text.Text, placeHolder, Value, 1, -1, CompareMethod.Text)
                         Exit For
                     End If
                 Next

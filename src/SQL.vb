@@ -226,7 +226,7 @@ Public Class SQL
                 End If
             Next
 
-            rows = DataTableSearch(NewTB, "ID", "'" & sKeyValue & "'")
+            rows = DataTableSearch(NewTB, "ID", "'" & Replace(sKeyValue, "'", "''") & "'")
             If rows.Length <= 0 Then
                 CheckRow = NewTB.NewRow
                 Rowexists = False
@@ -519,11 +519,11 @@ Public Class SQL
             If Len(HostName) = 0 Then
                 Throw New Exception("The host name cannot be empty!")
             End If
-            If Len(UserName) = 0 Then
+            If Len(UserName) = 0 And Not TrustedConnection Then
                 Throw New Exception("The user name cannot be empty!")
             End If
 
-            If Len(PassWord) = 0 Then
+            If Len(PassWord) = 0 And Not TrustedConnection Then
                 Throw New Exception("The password cannot be empty!")
             End If
 
@@ -701,7 +701,7 @@ Public Class SQL
         comm.CommandType = CommandType.Text
         comm.CommandTimeout = CommandTimeOut
         If KeyParam IsNot Nothing Then comm.Parameters.Add(KeyParam)
-        Return comm.ExecuteReader(CommandBehavior.CloseConnection)
+        Return comm.ExecuteReader(If(CN Is Nothing, CommandBehavior.CloseConnection, CommandBehavior.Default))
     End Function
 
     Public Shared Function RecordCount(ByVal TableName As String, ByVal KeyField As String) As Integer
@@ -797,7 +797,7 @@ Public Class SQL
 
     End Sub
 
-    Public Shared Function DataBases(Optional ByVal sUserName As String = "dummy", Optional ByVal sPassWord As String = "dummy") As List(Of String)
+    Public Shared Function DataBases(Optional ByVal sUserName As String = "", Optional ByVal sPassWord As String = "") As List(Of String)
         On Error Resume Next
         Dim thisDS As New DataSet
         Dim NameList As List(Of String)
@@ -1046,7 +1046,7 @@ Public Class SQL
         Dim comm As SqlClient.SqlCommand = New SqlClient.SqlCommand(DataSource, CN)
         comm.CommandType = CommandType.Text
         comm.CommandTimeout = CommandTimeOut
-        Dim reader As SqlClient.SqlDataReader = comm.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim reader As SqlClient.SqlDataReader = comm.ExecuteReader()
         Return reader
     End Function
 
@@ -1130,6 +1130,7 @@ Public Class SQL
             TmpDS.WriteXml(dsXMLPath, XmlWriteMode.WriteSchema)
             TmpDS = Nothing
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -1181,6 +1182,7 @@ Public Class SQL
             MsgBox(ex.Message + ex.StackTrace, , SourceTb & " Bulk Copy Exception")
         Finally
             If bulkcopy IsNot Nothing Then bulkcopy.Close()
+            If DR IsNot Nothing Then DR.Close()
             DR = Nothing
         End Try
     End Sub
@@ -1196,8 +1198,9 @@ Public Class SQL
             NewDS = New DataSet
             NewDA.SelectCommand = command
             NewDA.Fill(NewDS)
+            command.Connection.Close()
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -1306,8 +1309,6 @@ Public Class SQL
         If Not rs.HasRows Then
             rs.Close()
 
-            Connection.Close()
-
             Return ""
         End If
 
@@ -1322,8 +1323,6 @@ Public Class SQL
         End While
 
         rs.Close()
-
-        Connection.Close()
 
         Return String.Join(Delim, FieldList)
 

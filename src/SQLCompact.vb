@@ -61,7 +61,7 @@ Public Class SQLCompact
                     val = row(fld).ToString
                     Select Case row(fld).GetType.ToString
                         Case "System.DBNull"
-                            fld = ""
+                            val = Nothing
                     End Select
 
                     If clsDL.MvSearch(TheClass.DateFields, fld, ",") > 0 Then
@@ -72,7 +72,7 @@ Public Class SQLCompact
                             clsDL.PropertySet(TheClass, fld, Nothing)
                         End If
                     Else
-                        clsDL.PropertySet(TheClass, fld, row(Fields(k)))
+                        clsDL.PropertySet(TheClass, fld, If(val Is Nothing, Nothing, row(Fields(k))))
                     End If
                 Next
             Next
@@ -119,7 +119,7 @@ Public Class SQLCompact
                     If Len(field) = 0 Then
                         .Parameters.AddWithValue("@" & field, DBNull.Value)
                     Else
-                        .Parameters.AddWithValue("@" & field, IIf(IsDate(clsDL.PropertyGet(TheClass, field)), CDate(clsDL.PropertyGet(TheClass, field)), DBNull.Value))
+                        .Parameters.AddWithValue("@" & field, If(IsDate(clsDL.PropertyGet(TheClass, field)), CDate(clsDL.PropertyGet(TheClass, field)), DBNull.Value))
                     End If
                 Else
                     .Parameters.AddWithValue("@" & field, clsDL.PropertyGet(TheClass, field))
@@ -566,7 +566,7 @@ Public Class SQLCompact
                     cField += row(s).ToString & clsDL.FM
                 End If
             Next
-            r = DataTableSearch(myTable, "ID", "'" & cField & "'")
+            r = DataTableSearch(myTable, "ID", "'" & Replace(cField, "'", "''") & "'")
             If r.Length <= 0 Then
                 dRow = myTable.NewRow
                 Exists = False
@@ -853,7 +853,7 @@ Public Class SQLCompact
         Connection.Close()
     End Sub
 
-    Public Overloads Shared Function DataBases(Optional ByVal sUserName As String = "dummy", Optional ByVal sPassWord As String = "dummy") As List(Of String)
+    Public Overloads Shared Function DataBases(Optional ByVal sUserName As String = "", Optional ByVal sPassWord As String = "") As List(Of String)
         On Error Resume Next
         Dim DS As New DataSet
         Dim strList As New List(Of String)
@@ -865,6 +865,7 @@ Public Class SQLCompact
         If Len(sPassWord) > 0 Then
             PassWord = sPassWord
         End If
+        Dim sDatabase As String = Database
         Database = "master"
 
         OpenDS("select [name] from master.dbo.sysdatabases WHERE NOT name IN ('tempdb','master','model','msdb')", DS)
@@ -873,6 +874,7 @@ Public Class SQLCompact
 
             strList.Add(r("name").ToString)
         Next
+        Database = sDatabase
 
         Return strList
 
@@ -880,13 +882,13 @@ Public Class SQLCompact
 
     Public Shared Property ConnectionString As String
         Get
+            If Len(_ConnectionString) > 0 Then Return _ConnectionString
             If UseDataFolder Then
                 Dim RemData As String = Files.File_Token(Database, Files.FileTokenType.FileName, "\", False)
-                _ConnectionString = "Data Source='|DataDirectory|\" & RemData & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
+                Return "Data Source='|DataDirectory|\" & RemData & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
             Else
-                _ConnectionString = "Data Source='" & Database & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
+                Return "Data Source='" & Database & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
             End If
-            Return _ConnectionString
         End Get
         Set(ByVal value As String)
             _ConnectionString = value
@@ -922,7 +924,7 @@ Public Class SQLCompact
             Database = dbName
         End If
         Files.File_Delete(Database)
-        Return Files.File_Exists(Database)
+        Return Not Files.File_Exists(Database)
     End Function
     Public Shared Function DatabaseRepair() As Boolean
         Engine = New SqlCeEngine(ConnectionString)
@@ -932,6 +934,7 @@ Public Class SQLCompact
         Engine.Compact(Nothing)
         Engine.Shrink()
         DatabaseRepair = Engine.Verify()
+        Engine.Dispose()
     End Function
 
     Public Shared Function OpenConnection(Optional ByVal dbName As String = "", Optional ByVal dbUserName As String = "", Optional ByVal dbPassword As String = "", Optional ByVal bCaseSensitive As Boolean = False, Optional ByVal bUseCredentials As Boolean = True) As SqlCeConnection
@@ -1421,6 +1424,7 @@ Public Class SQLCompact
             RunQuery("DELETE FROM [" & TargetTb & "]", Connection)
         End If
         RunQuery("INSERT INTO [" & TargetTb & "] SELECT * FROM [" & SourceTb & "]", Connection)
+        Connection.Close()
     End Sub
     Public Overloads Shared Sub TableCopy(ByVal SourceTb As String, ByVal TargetTb As String, ByVal CN As SqlCeConnection, Optional ByVal TargetClear As Boolean = True)
         If TargetClear = True Then
@@ -1436,6 +1440,7 @@ Public Class SQLCompact
         NewDS = New DataSet
         dap.SelectCommand = del
         dap.Fill(NewDS)
+        del.Connection.Close()
     End Sub
 
     Public Shared Function RecordExists(ByVal TableName As String, ByVal KeyField As String, ByVal KeyValue As String, Optional ByVal KeyType As String = "text") As Boolean

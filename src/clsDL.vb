@@ -615,10 +615,12 @@ Public Class clsDL : Implements INotifyPropertyChanged
     ''' </summary>
     Public Shared Sub Email_Send(ByVal FromAddress As String, ByVal ToAddress As String, ByVal CCAddress As String, ByVal Subject As String, ByVal MsgBody As String, ByVal SMTP As String)
         Try
-            Dim mail As New Net.Mail.MailMessage(FromAddress, ToAddress, Subject, MsgBody)
-            Dim client As New Mail.SmtpClient(SMTP)
-            mail.CC.Add(CCAddress)
-            client.Send(mail)
+            Using mail As New Net.Mail.MailMessage(FromAddress, ToAddress, Subject, MsgBody)
+                Using client As New Mail.SmtpClient(SMTP)
+                    mail.CC.Add(CCAddress)
+                    client.Send(mail)
+                End Using
+            End Using
         Catch ex As Exception
             clsFineUI.MyAlert("Email Error", ex.Message, "")
         End Try

@@ -51,17 +51,20 @@ Public Class clsFineUI
 
         For num = 0 To lstRecords.Count - 1
             id = lstRecords.Item(num)
-            ToolBar.AddMenuHyperLinkMenuHyperLink(btParent, "menu-" & id, PrefixCaption & id, "frmReports.aspx?report=" & rptName.ToLower & "&id=" & id, True, CType(1320, Icon), "", "_self")
+            ToolBar.AddMenuHyperLinkMenuHyperLink(btParent, "menu-" & id, PrefixCaption & id, "frmReports.aspx?report=" & rptName.ToLower & "&id=" & WebSite.URLEncode(id), True, CType(1320, Icon), "", "_self")
         Next
 
     End Sub
+
+    ' Extensions that the web server runs instead of serving; File_Upload refuses them.
+    Private Shared ReadOnly ServerExtensions() As String = {".aspx", ".asmx", ".ashx", ".asax", ".ascx", ".axd", ".master", ".config", ".cshtml", ".vbhtml", ".svc", ".soap", ".rem", ".asp", ".asa", ".cer", ".cdx", ".shtml", ".shtm", ".stm", ".php"}
 
     Public Shared Function File_Upload(ByVal picUpload As FineUI.FileUpload, ByVal ToPath As String) As String
         Dim FileName As String = picUpload.FileName
         If Len(FileName) > 0 Then
             FileName = Files.File_Token(FileName, Files.FileTokenType.FileName, "\", False)
             FileName = Path.GetFileName(FileName)
-            If Len(FileName) = 0 OrElse FileName = "." OrElse FileName = ".." Then
+            If Len(FileName) = 0 OrElse FileName = "." OrElse FileName = ".." OrElse ServerExtensions.Contains(Path.GetExtension(FileName.TrimEnd("."c, " "c)).ToLower) Then
                 Return ""
             End If
             If picUpload.HasFile Then
@@ -2933,7 +2936,7 @@ Public Class clsFineUI
                                 imgBtBox.CommandName = "Edit"
                                 imgBtBox.ToolTip = "Edit"
                                 AddHandler imgBtBox.DataBinding, AddressOf OnDataBinding
-                                imgBtBox.OnClientClick = "window.location.href='" & Grid.ParentForm & ".aspx?Action=edit&id={0}"
+                                imgBtBox.OnClientClick = "window.location.href='" & Grid.ParentForm & ".aspx?Action=edit&id={0}'; return false;"
                                 Container.Controls.Add(imgBtBox)
 
                                 spaceBox = New WebControls.Label()
@@ -2947,7 +2950,7 @@ Public Class clsFineUI
                                 imgBtBox.CommandName = "Delete"
                                 imgBtBox.ToolTip = "Delete"
                                 AddHandler imgBtBox.DataBinding, AddressOf OnDataBinding
-                                imgBtBox.OnClientClick = "window.location.href='" & Grid.ParentForm & ".aspx?Action=delete&id={0}"
+                                imgBtBox.OnClientClick = "window.location.href='" & Grid.ParentForm & ".aspx?Action=delete&id={0}'; return false;"
                                 Container.Controls.Add(imgBtBox)
 
                             Case ColumnTypeEnum.TypeCommand
@@ -3104,6 +3107,7 @@ Public Class clsFineUI
                                 Dim imgBtBox As WebControls.ImageButton
                                 imgBtBox = CType(sender, WebControls.ImageButton)
                                 imgBtBox.PostBackUrl = Grid.ParentForm & ".aspx?id=" & bindValue.ToString()
+                                imgBtBox.OnClientClick = String.Format(imgBtBox.OnClientClick, WebSite.URLEncode(bindValue.ToString()))
                             Case "Label"
                                 bindValue = DataBinder.Eval(container.DataItem, Column.ColumnID)
                                 lbl = CType(sender, WebControls.Label)

@@ -52,7 +52,7 @@ Public Class ChartTests
     Public Sub ChartIsBuiltRenderedAndSavedInARequest()
         Dim r() As String = WebHost.Run(AddressOf SalesChartPage).Split("|"c)
         Assert.Matches("^<span><img src=""ChartImg.axd"" alt="""" width=""640"" height=""480"" style=""border-width:0px;"" /><p>Figures in Rand</p></span>$", r(0))
-        Assert.Equal({"/Charts/Sales 2026.png", "Sales 2026", "Month", "Bottom", "Mar=30", "Column", "3", "Line", "2", "Red",
+        Assert.Equal({"Charts/Sales 2026.png", "Sales 2026", "Month", "Bottom", "Mar=30", "Column", "3", "Line", "2", "Red",
                       "Pears", "Outside", "60", "#PERCENT{P0}", "True"}, r.Skip(1).ToArray)
         Using img = Image.FromFile(Path.Combine(WebHost.Folder, "Charts", "Sales 2026.png"))
             Assert.Equal(New Size(640, 480), img.Size)
@@ -155,7 +155,7 @@ Public Class ChartTests
 
     <Fact>
     Public Sub SaveGoesUnderTheParentFolderAndAFailedWriteIsSwallowed()
-        Assert.Equal("Reports/Charts/Q1Q2.png|Missing/Charts/Q3.png", WebHost.Run(AddressOf SaveUnderParentFolderPage))
+        Assert.Equal("Reports/Charts/Q1Q2.png|", WebHost.Run(AddressOf SaveUnderParentFolderPage))
         Assert.True(File.Exists(Path.Combine(WebHost.Folder, "Reports", "Charts", "Q1Q2.png")))
         Assert.False(File.Exists(Path.Combine(WebHost.Folder, "Missing", "Charts", "Q3.png")))
     End Sub

@@ -103,6 +103,8 @@ Public Class FineUITests
         result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|" & clsFineUI.File_Data(fu) & "|")
         HttpContext.Current = New HttpContext(New UploadRequest("..", "x"))
         result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|")
+        HttpContext.Current = New HttpContext(New UploadRequest("page.ASPX", "x"))
+        result.Append(clsFineUI.File_Upload(fu, "~/uploads") & File.Exists(outer.Server.MapPath("~/uploads/page.ASPX")) & "|")
         HttpContext.Current = New HttpContext(New UploadRequest("empty.txt", ""))
         result.Append(clsFineUI.File_Upload(fu, "~/uploads") & "|" & File.Exists(outer.Server.MapPath("~/uploads/empty.txt")))
         HttpContext.Current = outer
@@ -112,7 +114,7 @@ Public Class FineUITests
     <Fact>
     Public Sub UploadSavesThePostedFileUnderTheMappedFolder()
         Dim body = WebHost.Run(AddressOf Upload)
-        Assert.Equal("/uploads/notes.txt|hello upload|||False", body)
+        Assert.Equal("/uploads/notes.txt|hello upload||False||False", body)
         Assert.Equal("hello upload", File.ReadAllText(Path.Combine(WebHost.Folder, "uploads", "notes.txt")))
         Assert.Equal("http://h/x?y", clsFineUI.ResolveUrl("http://h/x?y"))
         Assert.Equal("/abs", clsFineUI.ResolveUrl("/abs"))
@@ -360,6 +362,14 @@ Public Class FineUITests
         Assert.Contains("src=""~/images/b.gif""", cells(4))
         Assert.Contains("> Bob</span>", cells(4))
         Assert.Equal(" Bob", clsFineUI.Grid.GetRowList(grd, 1)(4))
+
+        ' Edit and delete buttons go to the parent form with the row's key.
+        clsFineUI.Grid.Clear(grd, "People", "ID")
+        clsFineUI.Grid.ParentForm = "frmPerson"
+        clsFineUI.Grid.AddTemplateField("Act", "ID", "Act", clsFineUI.Grid.ColumnTypeEnum.TypeEditCancel)
+        clsFineUI.Grid.Update(People())
+        clsFineUI.Grid.ParentForm = ""
+        Assert.Contains("window.location.href=&#39;frmPerson.aspx?Action=delete&amp;id=2&#39;; return false;", clsFineUI.Grid.GetRowList(grd, 1, False)(0))
 
         clsFineUI.Grid.Clear(grd, "My]Table")
         clsFineUI.Grid.Top200 = True

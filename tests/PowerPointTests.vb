@@ -67,8 +67,8 @@ Public Class PowerPointTests
         ppt.AddField("{name}", "Anna")
         ppt.AddField("{AMOUNT}", "12.50")
         ppt.Process()
-        ' Case is ignored and the whole run is replaced; slide 2 is not touched.
-        Assert.Equal({"Anna|12.50|none", "{Name} again"}, SlideTexts(ppt.FileName))
+        ' Case is ignored and the placeholder is replaced within its run; slide 2 is not touched.
+        Assert.Equal({"Dear Anna|Total 12.50|none", "{Name} again"}, SlideTexts(ppt.FileName))
         Assert.Throws(Of ArgumentException)(Sub() ppt.AddField("{name}", "Bob"))
     End Sub
 
@@ -96,11 +96,21 @@ Public Class PowerPointTests
 
     <Fact>
     Public Sub SaveAsImageWritesThePdfAndAPngOfPage1()
-        Dim ppt As New PowerPoint With {.FileName = MakeDeck("deck.pptx", False, {"First page"}, {"Second page"})}
-        ' Without bSaveAsPDF the PDF must already be there.
-        Assert.Throws(Of FileNotFoundException)(Function() ppt.SaveAsImage())
-        Dim png As String = ppt.SaveAsImage(True)
-        Assert.Equal(Path.Combine(Folder, "deck.png"), png)
+        MakeDeck("deck.pptx", False, {"First page"}, {"Second page"})
+        ' "~/" is dropped: the deck, the PDF and the PNG are all in the current folder.
+        Dim ppt As New PowerPoint With {.FileName = "~/deck.pptx"}
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Folder
+        Dim png As String
+        Try
+            ' Without bSaveAsPDF the PDF must already be there.
+            Assert.Throws(Of FileNotFoundException)(Function() ppt.SaveAsImage())
+            png = ppt.SaveAsImage(True)
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+        Assert.Equal("deck.png", png)
+        png = Path.Combine(Folder, png)
         Dim pdf As String = File.ReadAllText(Path.Combine(Folder, "deck.pdf"))
         Assert.StartsWith("%PDF", pdf)
         Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(pdf, "/Type\s*/Page[^s]").Count)

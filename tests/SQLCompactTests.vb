@@ -32,6 +32,15 @@ Public Class SQLCompactTests
         Public Property IsNew As Boolean
     End Class
 
+    Public Class Visit
+        Public Property ID As Integer = -1
+        Public Property Due As String = ""
+        Public Property FieldsToUpdate As String = "ID,Due"
+        Public Property DateFields As String = "Due"
+        Public Property Exists As Boolean
+        Public Property IsNew As Boolean
+    End Class
+
     Public Class Country
         Public Property Code As String = ""
         Public Property Name As String = ""
@@ -58,8 +67,12 @@ Public Class SQLCompactTests
         ' Not overwritten: the file and its password stay.
         Assert.True(SQLCompact.DatabaseCreate(f, "Third3", False))
         Assert.False(SQLCompact.UserCanLogin("sa", "Third3"))
+        ' A connection string that is set is used as it is.
+        SQLCompact.ConnectionString = "Data Source='" & f & "'; LCID=1033; Password='Other2'; Encrypt = True; Case Sensitive = False;"
+        SQLCompact.RunQuery("CREATE TABLE [T] ([A] INT)")
+        SQLCompact.ConnectionString = ""
 
-        Assert.False(SQLCompact.DatabaseDelete(f))
+        Assert.True(SQLCompact.DatabaseDelete(f))
         Assert.False(File.Exists(f))
         Assert.ThrowsAny(Of Exception)(Sub() SQLCompact.OpenConnection(f, "sa", "Other2"))
     End Sub
@@ -105,7 +118,7 @@ Public Class SQLCompactTests
         Assert.Equal(4, SQLCompact.RecordCount("People", "ID"))
         Assert.Equal("Cyril;" & New Date(2000, 1, 2).ToString, SQLCompact.RecordReadToMv("People", "ID", "4", "Name,Born", ";", "number"))
 
-        ' A long key; a NULL date leaves the property as it was.
+        ' A long key; a NULL date reads as an empty date.
         Dim bob As New Person
         SQLCompact.Read("People", "ID", "2", SQLCompact.FieldType.OfLong, bob)
         Assert.True(bob.Exists)
@@ -115,6 +128,11 @@ Public Class SQLCompactTests
         Dim missing As New Person
         SQLCompact.Read("People", "ID", "99", SQLCompact.FieldType.OfInteger, missing)
         Assert.False(missing.Exists)
+
+        ' An empty date is saved as NULL.
+        SQLCompact.RunQuery("CREATE TABLE [Visits] ([ID] INT NOT NULL, [Due] DATETIME NULL)")
+        SQLCompact.Save("Visits", "ID", New Visit)
+        Assert.True(SQLCompact.RecordExists("Visits", "ID", "1", "number"))
     End Sub
 
     <Fact>
@@ -129,7 +147,7 @@ Public Class SQLCompactTests
         Assert.Equal("Code,Name", c.FieldsToUpdate)
         SQLCompact.RunQuery("INSERT INTO [Countries] VALUES ('ZZ', NULL)")
         SQLCompact.Read("Countries", "Code", "ZZ", SQLCompact.FieldType.OfString, c)
-        Assert.Equal("Oklahoma", c.Name)
+        Assert.Null(c.Name)
     End Sub
 
     <Fact>
@@ -250,6 +268,8 @@ Public Class SQLCompactTests
         Assert.Equal(3, SQLCompact.XML_OpenSavedDataSet(xml).Tables(0).Rows.Count)
         ' SQL Server's database list is not on SQL Server Compact: empty.
         Assert.Empty(SQLCompact.DataBases())
+        ' The database and login stay.
+        Assert.True(SQLCompact.RecordExists("People", "ID", "1", "number"))
     End Sub
 
     <Fact>
@@ -274,6 +294,7 @@ Public Class SQLCompactTests
         ' TableCopy on the shared connection and on a given one; DataTable_WriteToServer.
         SQLCompact.RunQuery("CREATE TABLE [Copy] ([ID] INT, [Name] NVARCHAR(100), [Born] DATETIME)")
         SQLCompact.TableCopy("People", "Copy")
+        Assert.Equal(ConnectionState.Closed, SQLCompact.Connection.State)
         Assert.Equal(4, SQLCompact.RecordCount("Copy", "ID"))
         Dim cn = SQLCompact.OpenConnection(f, "sa", "Secret1")
         SQLCompact.TableCopy("People", "Copy", cn, False)
@@ -304,6 +325,7 @@ Public Class SQLCompactTests
         Assert.Equal("Region,Month,Amount", SQLCompact.DataTableColumnNames(t))
         Assert.Single(SQLCompact.DataTableSearch(t, "Region", "'South'"))
         Assert.Equal("10;5;7;1", SQLCompact.DataSetField(ds, "Amount"))
+        t.Rows.Add("O'Hare", "Jan", "2")
 
         Dim names As String = ""
         Dim pivot As DataSet = SQLCompact.PivotTable("u", ds, "Region", "Month", "Amount", names)
@@ -312,6 +334,7 @@ Public Class SQLCompactTests
         Assert.Equal(11.0, north("Jan"))
         Assert.Equal(5.0, north("Feb"))
         Assert.Equal(16.0, north("Amount"))
+        Assert.Equal(2.0, pivot.Tables(0).Rows.Find("O'Hare")("Jan"))
 
         Assert.Equal("'P-'+ Cast(ID as varchar)", SQLCompact.CastField("P", "ID"))
         Assert.Equal("Left(Replace(Convert(varchar, D, 120),'-',''),6)", SQLCompact.FieldToYYYYMM("D"))

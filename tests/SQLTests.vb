@@ -62,6 +62,8 @@ Public Class SQLTests
         Assert.Equal("master", SQL.Database)
         Assert.Contains(Db, SQL.DataBases(User, Pwd))
         Assert.DoesNotContain("master", SQL.DataBases(User, Pwd))
+        ' The default arguments keep the login.
+        Assert.Contains(Db, SQL.DataBases())
     End Sub
 
     <Fact>
@@ -72,6 +74,9 @@ Public Class SQLTests
         Assert.Equal("The host name cannot be empty!", Assert.Throws(Of Exception)(Function() SQL.ConnectionString).Message)
         SQL.HostName = Host : SQL.Database = "NoSuchDatabase"
         Assert.False(SQL.UserCanLogin(User, Pwd))
+        ' A trusted login needs no user name or password.
+        SQL.TrustedConnection = True : SQL.UserName = "" : SQL.PassWord = ""
+        Assert.Contains("Integrated Security = SSPI", SQL.ConnectionString)
     End Sub
 
     <Fact>
@@ -89,7 +94,7 @@ Public Class SQLTests
         rs = SQL.OpenDataReader("select ID from Sales where Region = 'South'", cn)
         Assert.True(rs.Read()) : Assert.Equal(4, rs("ID")) : Assert.False(rs.Read())
         rs.Close()
-        Assert.Equal(ConnectionState.Closed, cn.State)
+        Assert.Equal(ConnectionState.Open, cn.State)
 
         Assert.Equal(6, SQL.OpenDataSet("select * from Sales").Tables(0).Rows.Count)
         Assert.Equal(2, SQL.OpenDataSet("select * from Sales where Rep = 'Bob' or Region = 'South'", SQL.Connect()).Tables(0).Rows.Count)
@@ -100,6 +105,7 @@ Public Class SQLTests
         ds = Nothing
         SQL.OpenDS("select Amount from Sales where ID = 2", ds)
         Assert.Equal(5.5, ds.Tables(0).Rows(0)("Amount"))
+        Assert.Equal(ConnectionState.Closed, SQL.Connection.State)
         Assert.Equal(3, SQL.OpenDataTable("select * from Sales where Month = 'Jan' and Rep = 'Ann'").Rows.Count)
 
         SQL.Connection = SQL.Connect()
@@ -130,7 +136,13 @@ Public Class SQLTests
         Assert.True(SQL.RecordExists("Sales", "ID", "6", "long"))
         Assert.Equal("South|Ann", SQL.RecordReadToMv("Sales", "ID", "4", "Region,Rep", "|", "long"))
         Assert.Equal("", SQL.RecordReadToMv("Sales", "Region", "West", "Region,Rep"))
-        Assert.Equal("Bob", SQL.RecordReadToMv(SQL.Connect(), "Sales", "Region", "North", "Rep").Split(";"c)(2))
+        ' The caller's connection is used and stays open; the shared one is not needed.
+        Dim own = SQL.Connect()
+        SQL.Connection = Nothing
+        Assert.Equal("Bob", SQL.RecordReadToMv(own, "Sales", "Region", "North", "Rep").Split(";"c)(2))
+        Assert.Equal(4, SQL.TableMaxValue(own, "Sales", "ID", "Region = 'South'"))
+        Assert.Equal(ConnectionState.Open, own.State)
+        SQL.Connection = own
 
         SQL.RecordWriteAsMv("Sales", "ID", "6", "Rep,Month", "Di;Mar", ";", False, "long")
         Assert.Equal("East;Di;Mar", SQL.RecordReadToMv("Sales", "ID", "6", "Region,Rep,Month", ";", "long"))
@@ -143,7 +155,6 @@ Public Class SQLTests
         Assert.Equal(6, SQL.RecordCount("Sales", "Month"))
         Assert.Equal(3, SQL.RecordCount("select * from Sales where Rep = 'Ann' and Month = 'Jan'"))
         Assert.Equal(9, SQL.TableMaxValue("Sales", "ID"))
-        Assert.Equal(4, SQL.TableMaxValue(SQL.Connect(), "Sales", "ID", "Region = 'South'"))
         Assert.Equal(0, SQL.TableMaxValue("Sales", "ID", "Region = 'None'"))
     End Sub
 
@@ -218,6 +229,8 @@ Public Class SQLTests
         Assert.Single(found) : Assert.Equal(7.0, found(0)("Amount"))
         Assert.Equal("North;North;North;South;North", SQL.DataSetField(src, "Region"))
         Assert.Equal("[Ann]-[Ann]-[Bob]-[Ann]-[Ann]", SQL.DataSetField(src, "Rep", "-", "[{0}]"))
+        src.Tables(0).Rows.Add("O'Hare", "Di", "Jan", 2.0)
+        Assert.Equal(2.0, SQL.PivotTable("ann", src, "Region,Rep", "Month", "Amount", names).Tables(0).Rows.Find("O'Hare" & clsDL.FM & "Di")("Jan"))
     End Sub
 
     <Fact>
