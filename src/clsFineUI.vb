@@ -1752,7 +1752,7 @@ Public Class clsFineUI
 
         Public Shared Sub Sort(ByRef grd As FineUI.Grid, ByVal e As GridSortEventArgs)
             GridName = grd
-            Dim dv As DataView = If(TypeOf GridName.DataSource Is DataView, GridName.DataSource, GridName.DataSource.DefaultView)
+            Dim dv As DataView = If(TypeOf GridName.DataSource Is DataView, GridName.DataSource, If(GridName.DataSource, DataSource.Tables(0)).DefaultView)
             dv.Sort = String.Format("{0} {1}", e.SortField, e.SortDirection)
             GridName.DataSource = dv
             GridName.DataBind()
@@ -2413,6 +2413,8 @@ Public Class clsFineUI
             Next
             If dsTable IsNot Nothing Then
                 GridName.DataSource = dsTable
+                DataSource = New DataSet
+                DataSource.Tables.Add(dsTable.Copy())
             Else
                 If UseSQLCompact Then
                     GridName.DataSource = BindDataTableCompact()

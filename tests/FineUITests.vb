@@ -385,6 +385,7 @@ Public Class FineUITests
         Assert.Equal(2, grd.Rows.Count)
         Assert.Equal(3, clsFineUI.Grid.RecordCount)
         Assert.Equal(2, clsFineUI.Grid.PageCount)
+        grd.DataSource = Nothing ' after postback
         Assert.True(clsFineUI.Grid.Checked(grd, New FineUI.GridCommandEventArgs(0, 2)))
         Assert.False(clsFineUI.Grid.Checked(grd, New FineUI.GridCommandEventArgs(1, 2)))
         Assert.Equal("2", clsFineUI.Grid.RowID(grd, New FineUI.GridCommandEventArgs(1, 0)))
@@ -514,6 +515,9 @@ Public Class FineUITests
         clsFineUI.Grid.Update()
         Assert.Equal({"Pen|1|", "Pad|3|"}, Enumerable.Range(0, grd.Rows.Count).Select(Function(i) clsFineUI.Grid.GetRow(grd, i, "|")))
         Assert.Equal("3", clsFineUI.Grid.RowID(grd, 1))
+        grd.DataSource = Nothing ' after postback
+        clsFineUI.Grid.Sort(grd, New FineUI.GridSortEventArgs("Item", "ASC"))
+        Assert.Equal("Pad|3|", clsFineUI.Grid.GetRow(grd, 0, "|"))
     End Sub
 
 End Class
