@@ -91,8 +91,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
     ''' </summary>
     Public Shared Function ReadSetting(ByVal ID As String) As String
         Try
-            Dim myVal = CType(MyIni.GetVal("KeySettings", ID.ToLower), String)
-            Return myVal
+            Return CType(MyIni.GetVal("KeySettings", ID.ToLower), String)
         Catch ex As Exception
             Return ""
         End Try
@@ -436,8 +435,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         If vars.Contains(str) Then
             Try
-                Dim dvalue As Double = Double.Parse(vars(str).ToString())
-                Value = dvalue
+                Value = Double.Parse(vars(str).ToString())
 
             Catch ex2 As Exception
                 Throw New FormatException(
@@ -449,8 +447,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
             ' culture. The message quotes the part evaluated at this level of recursion, not the
             ' caller's whole formula.
             Try
-                Dim dvalue As Double = Double.Parse(str)
-                Value = dvalue
+                Value = Double.Parse(str)
             Catch ex2 As Exception
                 Throw New FormatException(
                 "Error evaluating '" & Expression &
@@ -541,7 +538,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
             Return Nothing
         End If
         If info.CanRead Then
-            Return CType(info.GetValue(p, Nothing), Object)
+            Return info.GetValue(p, Nothing)
         Else
             Return Nothing
         End If
@@ -584,8 +581,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
     Public Shared Function TelephoneMask(strTelephone As String, Optional MskLen As Integer = 10) As String
         strTelephone = strTelephone.Replace(" ", "").Trim
         If Len(strTelephone) < 10 Then strTelephone = StrFormat(strTelephone, "R0" & MskLen.ToString)
-        Dim sTelephone As String = Left(strTelephone, 3) & " " & Mid(strTelephone, 4, 3) & " " & Mid(strTelephone, 7)
-        Return sTelephone
+        Return Left(strTelephone, 3) & " " & Mid(strTelephone, 4, 3) & " " & Mid(strTelephone, 7)
     End Function
     ''' <summary>
     ''' Empty strMV still yields one item, so the result is Prefix alone. Items are trimmed after
@@ -815,7 +811,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
                 sOutput = Replace(sOutput, "}", "")
                 sOutput = Replace(sOutput, "[", "")
                 sOutput = Replace(sOutput, "]", "")
-                sOutput = Replace(sOutput, Chr(34), "")
+                sOutput = Replace(sOutput, Quote, "")
             ' Removes apostrophes; doubled ones go first as a pair.
             Case "Q"
                 sOutput = Replace(sOutput, "''", "")
@@ -865,7 +861,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
                 sOutput = Replace(sOutput, "[", "")
                 sOutput = Replace(sOutput, "]", "")
                 sOutput = Replace(sOutput, ".", "")
-                sOutput = Replace(sOutput, Chr(34), "")
+                sOutput = Replace(sOutput, Quote, "")
                 sOutput = Replace(sOutput, "`", "")
                 sOutput = Replace(sOutput, "'", "")
                 sOutput = Replace(sOutput, ",", "")
@@ -929,7 +925,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
         MvFromArray = ""
         Dim Counter As Integer
         Dim strValue As String
-        MvFromArray = ""
 
         If Not IsArray(vArray) Then Exit Function
 
@@ -1201,7 +1196,7 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         iPos = ArraySearch(arr, StrSearch)
 
-        Return Val(IIf(iPos = -1, 0, iPos + 1))
+        Return IIf(iPos = -1, 0, iPos + 1)
 
     End Function
 
@@ -1360,7 +1355,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         Dim Counter As Integer
         Dim arrVMData() As String = New String() {}
-        Dim strNewValue As String
         Dim strNewMV As String = ""
 
         ReDim arrVMData(0 To 0)
@@ -1374,7 +1368,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
         Next
 
         MvRemoveNoMoney = RemDelim(strNewMV, Delim)
-        Exit Function
 
     End Function
 
@@ -1386,7 +1379,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         Dim Counter As Integer
         Dim arrVMData() As String = New String() {}
-        Dim strNewValue As String
         Dim strNewMV As String = ""
 
         ReDim arrVMData(0 To 0)
@@ -1399,7 +1391,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
         Next
 
         MvRemoveBlanks = RemDelim(strNewMV, Delim)
-        Exit Function
 
     End Function
 
@@ -1412,7 +1403,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         Dim Counter As Integer
         Dim arrVMData() As String = New String() {}
-        Dim strNewValue As String
         Dim strNewMV As String = ""
 
         ReDim arrVMData(0 To 0)
@@ -1423,7 +1413,6 @@ Public Class clsDL : Implements INotifyPropertyChanged
         Next
 
         MvReverse = RemDelim(strNewMV, Delim)
-        Exit Function
 
     End Function
 
@@ -1643,14 +1632,14 @@ Public Class clsDL : Implements INotifyPropertyChanged
 
         Dim sDirection As String
         Dim sPadChar As String
-        Dim sStart As Integer
+        Dim iWidth As Integer
         Dim iLen As Integer
-        Dim iFinalStr As String
+        Dim sFinal As String
         Dim sTemp As String
 
         sDirection = Left$(sFormat, 1)
         sPadChar = Mid$(sFormat, 2, 1)
-        sStart = Val(Mid$(sFormat, 3))
+        iWidth = Val(Mid$(sFormat, 3))
 
         Select Case sPadChar
             Case "#"
@@ -1670,21 +1659,21 @@ Public Class clsDL : Implements INotifyPropertyChanged
         iLen = Len(strData)
 
         Select Case iLen
-            Case Is >= sStart
-                iFinalStr = Left$(strData, sStart)
+            Case Is >= iWidth
+                sFinal = Left$(strData, iWidth)
             Case Else
                 sTemp = sPadChar
-                sPadChar = StrDup(sStart - iLen, sTemp)
+                sPadChar = StrDup(iWidth - iLen, sTemp)
 
                 Select Case sDirection.ToUpper
                     Case "R"
-                        iFinalStr = sPadChar & strData
+                        sFinal = sPadChar & strData
                     Case Else
-                        iFinalStr = strData & sPadChar
+                        sFinal = strData & sPadChar
                 End Select
         End Select
 
-        Return iFinalStr
+        Return sFinal
 
     End Function
 

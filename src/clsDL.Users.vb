@@ -59,7 +59,7 @@ Partial Public Class clsDL
         Public Shared Sub Reset(ByVal sUserName As String)
 
             Dim strSQLCmnd As String = ""
-            Dim cmndUsers As New SqlCommand
+            Dim cmndUsers As SqlCommand
 
             strSQLCmnd = "UPDATE Users SET UserLastLogin = @UserLastLogin, UserPasswordExpiry = @UserPasswordExpiry WHERE UserName = @UserName"
             cmndUsers = SQL.OpenCommand(strSQLCmnd)

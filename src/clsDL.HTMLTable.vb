@@ -61,14 +61,14 @@ Partial Public Class clsDL
         Public Shared Sub AddRow(ParamArray Values() As String)
 
             Dim hIndex As Integer = 0
-            Dim iItem As String = ""
+            Dim sFormat As String = ""
             Dim Cell As TableCell
             Dim Row As New TableRow
             For Each strItem In Values
                 Cell = New TableCell
                 Row.Cells.Add(Cell)
-                iItem = Headers.Item(hIndex).OutputFormat
-                Cell.Text = String.Format(iItem, strItem.ToString)
+                sFormat = Headers.Item(hIndex).OutputFormat
+                Cell.Text = String.Format(sFormat, strItem.ToString)
                 Cell.HorizontalAlign = Headers.Item(hIndex).Align
                 Cell = Nothing
                 hIndex += 1

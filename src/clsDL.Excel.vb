@@ -14,9 +14,9 @@ Partial Public Class clsDL
             Dim lstCols As New List(Of String)
 
             Dim restrictions() As String = New String() {Nothing, Nothing, strTable, Nothing}
-            Dim dt_schema2 As DataTable = excelCon.GetSchema("Columns", restrictions)
+            Dim dtSchema As DataTable = excelCon.GetSchema("Columns", restrictions)
 
-            For Each dr As DataRow In dt_schema2.Rows
+            For Each dr As DataRow In dtSchema.Rows
                 lstCols.Add(dr("Column_Name").ToString)
             Next
 
@@ -32,9 +32,9 @@ Partial Public Class clsDL
             Dim Cols As String = ""
 
             Dim restrictions() As String = New String() {Nothing, Nothing, strTable, Nothing}
-            Dim dt_schema2 As DataTable = excelCon.GetSchema("Columns", restrictions)
+            Dim dtSchema As DataTable = excelCon.GetSchema("Columns", restrictions)
 
-            For Each dr As DataRow In dt_schema2.Rows
+            For Each dr As DataRow In dtSchema.Rows
                 Cols = Cols & dr("Column_Name").ToString & Delim
             Next
             Cols = RemDelim(Cols, Delim)
