@@ -57,16 +57,12 @@ Public Class SQL
 
         If bFixNames = True Then
             Dim i As Integer
-            Dim sFieldName As String
             For i = 0 To UBound(column)
-                sFieldName = column(i)
-                sFieldName = clsDL.Iconv(sFieldName, "")
-                column(i) = sFieldName
+                column(i) = clsDL.Iconv(column(i), "")
             Next
         End If
 
-        Dim columnCollection_Value As String = Join(column, Delim)
-        Return columnCollection_Value
+        Return Join(column, Delim)
     End Function
 
     Public Shared Function DataSetColumnValues(ByRef SourceDS As DataSet, ByVal ColumnName As String) As List(Of String)
@@ -76,26 +72,25 @@ Public Class SQL
     End Function
 
     Public Shared Function DataSetColumnNames(ByRef SourceDS As DataSet) As String
-        Dim Crs As String = ""
+        Dim Cols As String = ""
         For Each col As DataColumn In SourceDS.Tables(0).Columns
-            Crs = Crs & col.ColumnName & ","
+            Cols = Cols & col.ColumnName & ","
         Next
-        Crs = clsDL.RemDelim(Crs, ",")
-        Return Crs
+        Cols = clsDL.RemDelim(Cols, ",")
+        Return Cols
     End Function
 
     Public Shared Function DataTableColumnNames(ByRef SourceDS As DataTable) As String
-        Dim Crs As String = ""
+        Dim Cols As String = ""
         For Each col As DataColumn In SourceDS.Columns
-            Crs = Crs & col.ColumnName & ","
+            Cols = Cols & col.ColumnName & ","
         Next
-        Crs = clsDL.RemDelim(Crs, ",")
-        Return Crs
+        Cols = clsDL.RemDelim(Cols, ",")
+        Return Cols
     End Function
 
     Public Shared Function DataTableSearch(ByRef SourceDT As DataTable, ByVal ColumnToSearch As String, ByVal ColumnValue As String) As DataRow()
-        Dim ViewRows = SourceDT.Select(ColumnToSearch & " = " & ColumnValue, ColumnToSearch & " ASC", DataViewRowState.CurrentRows)
-        Return ViewRows
+        Return SourceDT.Select(ColumnToSearch & " = " & ColumnValue, ColumnToSearch & " ASC", DataViewRowState.CurrentRows)
     End Function
 
     Public Shared Sub Table_UpCaseFields(ByVal tblName As String, ByVal fldNames As String)
@@ -107,7 +102,6 @@ Public Class SQL
             If Len(strTmp) <= 0 Then Continue For
             RunQuery("update [" & tblName & "] set [" & strTmp & "] = UPPER(" & strTmp & ");", True)
         Next
-        Exit Sub
     End Sub
 
     '"map Usr,EqData,ENTRY_YEAR_MONTH, DESCRIPTION,TOTAL_COST,Sum
@@ -488,8 +482,6 @@ Public Class SQL
         Dim istart As Integer
         Dim thisDS As DataSet
         Dim dtRow As DataRow
-        thisDS = New DataSet
-
         thisDS = SQL.RecordSeek(TableName, IdxName, idxValue, IdxName & "," & fldIncrement, IdxType)
         istart = thisDS.Tables(0).Rows.Count - 1
         If istart < 0 Then
@@ -511,7 +503,6 @@ Public Class SQL
     Public Shared ReadOnly Property ConnectionString() As String
         Get
             Dim sEngineToken As String = ""
-            Dim sFileToken As String = ""
             Dim sConnectString2 As String = ""
             If Len(Database) = 0 Then
                 Throw New Exception("The database name cannot be empty!")
@@ -530,7 +521,6 @@ Public Class SQL
             'Capture the  extension of the database to determine the engine type: accdb, mdb, mdf, 
 
             sEngineToken = Files.File_Token(Database, Files.FileTokenType.Extension, "\", False)
-            sFileToken = Files.File_Token(Database, Files.FileTokenType.FileNameOnly, "\", False)
 
 
             If IsExpress = True Then
@@ -605,7 +595,7 @@ Public Class SQL
     End Function
 
     Public Shared Function Connect(Optional ByVal sHostName As String = "", Optional ByVal sUserName As String = "", Optional ByVal sPassWord As String = "", Optional ByVal DbName As String = "", Optional ByVal IsExpress As Boolean = False) As SqlClient.SqlConnection
-        Dim CN As SqlConnection = New SqlConnection
+        Dim CN As SqlConnection
         If Len(sHostName.Trim) > 0 Then HostName = sHostName.Trim
         If Len(DbName.Trim) > 0 Then Database = DbName.Trim
         If Len(sUserName.Trim) > 0 Then UserName = sUserName.Trim
@@ -624,8 +614,7 @@ Public Class SQL
             End Select
 
             If SQL.KeepLog Then
-                Dim fTmp As String = SQL.LogFile
-                Files.File_Update(fTmp, clsDL.DateTimeDone & ", " & UserName & ", Open Connection To " & SQL.Database & " @ " & SQL.HostName, True)
+                Files.File_Update(SQL.LogFile, clsDL.DateTimeDone & ", " & UserName & ", Open Connection To " & SQL.Database & " @ " & SQL.HostName, True)
             End If
             Return CN
         Catch ex As Exception
@@ -683,9 +672,9 @@ Public Class SQL
     Private Shared Function OpenKeyDataSet(ByVal Query As String, ByVal KeyParam As SqlParameter, ByVal CN As SqlConnection) As DataSet
         Dim comm As New SqlClient.SqlCommand(Query, CN)
         If KeyParam IsNot Nothing Then comm.Parameters.Add(KeyParam)
-        Dim Command As New SqlClient.SqlDataAdapter(comm)
+        Dim Adapter As New SqlClient.SqlDataAdapter(comm)
         Dim ds As New DataSet
-        Command.Fill(ds)
+        Adapter.Fill(ds)
         Return ds
     End Function
 
@@ -775,12 +764,12 @@ Public Class SQL
         arrFields = Split(tbFields, ",")
         arrFieldValues = Split(TbValues, FieldsValuesDelim)
         mx = UBound(arrFields)
-        ReDim Preserve arrFieldValues(CInt(mx))
+        ReDim Preserve arrFieldValues(mx)
         Dim comm As SqlCommand = OpenCommand("")
         Dim sSets As String = "", sValues As String = ""
         For Cpos = 0 To mx
-            fldName = arrFields(CInt(Cpos))
-            FldValue = arrFieldValues(CInt(Cpos))
+            fldName = arrFields(Cpos)
+            FldValue = arrFieldValues(Cpos)
             'Save with proper formatting
             NewRow.Item(fldName) = FldValue
             comm.Parameters.AddWithValue("@p" & Cpos, FldValue)
@@ -793,7 +782,6 @@ Public Class SQL
         NewRow.AcceptChanges()
 
         Connection.Close()
-        Exit Sub
 
     End Sub
 
@@ -857,7 +845,7 @@ Public Class SQL
 
             sList = New List(Of String)
             For i = 0 To mx
-                strTmp = arrFields(CInt(i))
+                strTmp = arrFields(i)
                 Recordvalue = RemNull(rs, strTmp)
                 'format the returned value if a format is provided
                 If Len(OutputFormat) > 0 Then Recordvalue = Format(Recordvalue, OutputFormat)
@@ -918,8 +906,7 @@ Public Class SQL
         Dim comm As SqlClient.SqlCommand = New SqlClient.SqlCommand(DataSource, Connection)
         comm.CommandType = CommandType.Text
         comm.CommandTimeout = CommandTimeOut
-        Dim reader As SqlClient.SqlDataReader = comm.ExecuteReader(CommandBehavior.CloseConnection)
-        Return reader
+        Return comm.ExecuteReader(CommandBehavior.CloseConnection)
     End Function
 
     Public Shared Function OpenDataReader(ByVal DataSource As String) As SqlDataReader
@@ -933,14 +920,11 @@ Public Class SQL
 
         Connection = New SqlClient.SqlConnection(ConnectionString)
         Connection.Open()
-        Dim iCount As Integer
-
         Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("select * from [" & TblName & "]", Connection)
         Dim reader As SqlClient.SqlDataReader = cmd.ExecuteReader(CommandBehavior.KeyInfo)
         Dim schemaTable As DataTable = reader.GetSchemaTable()
 
 
-        iCount = schemaTable.Rows.Count
         Dim col As ColumnDefinition
         For Each row As DataRow In schemaTable.Rows
             col = New ColumnDefinition
@@ -976,14 +960,11 @@ Public Class SQL
         'returns the list of columns for a table
         Dim ColumnsList As List(Of ColumnDefinition) = New List(Of ColumnDefinition)
 
-        Dim iCount As Integer
-
         Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("select * from [" & TblName & "]", cCN)
         Dim reader As SqlClient.SqlDataReader = cmd.ExecuteReader(CommandBehavior.KeyInfo)
         Dim schemaTable As DataTable = reader.GetSchemaTable()
 
 
-        iCount = schemaTable.Rows.Count
         Dim col As ColumnDefinition
         For Each row As DataRow In schemaTable.Rows
             col = New ColumnDefinition
@@ -1046,8 +1027,7 @@ Public Class SQL
         Dim comm As SqlClient.SqlCommand = New SqlClient.SqlCommand(DataSource, CN)
         comm.CommandType = CommandType.Text
         comm.CommandTimeout = CommandTimeOut
-        Dim reader As SqlClient.SqlDataReader = comm.ExecuteReader()
-        Return reader
+        Return comm.ExecuteReader()
     End Function
 
     Public Shared Function OpenDataReader(ByVal DataSource As String, ByVal CN As SqlConnection) As System.Data.SqlClient.SqlDataReader
@@ -1060,31 +1040,29 @@ Public Class SQL
     End Function
 
     Public Shared Function OpenDataSet(ByVal sourceSQL As String) As DataSet
-        Dim SQL As String = sourceSQL
-        Dim Command As New SqlClient.SqlDataAdapter(SQL, Connection)
+        Dim Adapter As New SqlClient.SqlDataAdapter(sourceSQL, Connection)
         Dim ds As New DataSet
 
-        Command.Fill(ds)
+        Adapter.Fill(ds)
         Return ds
     End Function
 
     Public Shared Function OpenDataSet(ByVal sourceSQL As String, ByRef cCn As SqlConnection) As DataSet
-        Dim SQL As String = sourceSQL
-        Dim Command As New SqlClient.SqlDataAdapter(SQL, cCn)
+        Dim Adapter As New SqlClient.SqlDataAdapter(sourceSQL, cCn)
         Dim ds As New DataSet
 
-        Command.Fill(ds)
+        Adapter.Fill(ds)
         Return ds
     End Function
 
     Public Shared Sub OpenDataSet(ByVal sourceSQL As String, ByRef cCn As SqlConnection, ByRef cDS As DataSet, ByRef cDA As SqlDataAdapter)
         If Left(sourceSQL, 7).ToLower <> "select " Then sourceSQL = "select * from [" & sourceSQL & "]"
-        Dim Command As New SqlClient.SqlDataAdapter(sourceSQL, cCn)
+        Dim Adapter As New SqlClient.SqlDataAdapter(sourceSQL, cCn)
         Dim ds As New DataSet
 
-        Command.Fill(ds)
+        Adapter.Fill(ds)
         cDS = ds
-        cDA = Command
+        cDA = Adapter
     End Sub
 
     Public Shared Function OpenDataTable(ByVal SourceSQL As String) As DataTable
@@ -1119,8 +1097,7 @@ Public Class SQL
     Public Shared Function OpenDataTableReader(ByVal sourceSQL As String, ByVal sourceTb As String) As DataTableReader
         If Left(sourceSQL, 7).ToLower <> "select " Then sourceSQL = "select * from [" & sourceSQL & "]"
         Dim dt As DataTable = OpenDataTable(sourceSQL, sourceTb)
-        Dim dtr As DataTableReader = New DataTableReader(dt)
-        Return dtr
+        Return New DataTableReader(dt)
     End Function
 
     Public Shared Sub XML_SaveDataSet(ByVal SourceSQL As String, ByVal dsXMLPath As String)
@@ -1269,7 +1246,7 @@ Public Class SQL
         mx = UBound(arrFields)
         While rs.Read
             For i = 0 To mx
-                fldName = arrFields(CInt(i))
+                fldName = arrFields(i)
                 FieldValue = RemNull(rs, fldName)
                 FieldList.Add(FieldValue)
             Next
@@ -1316,7 +1293,7 @@ Public Class SQL
         mx = UBound(arrFields)
         While rs.Read
             For i = 0 To mx
-                fldName = arrFields(CInt(i))
+                fldName = arrFields(i)
                 FieldValue = RemNull(rs, fldName)
                 FieldList.Add(FieldValue)
             Next

@@ -39,14 +39,14 @@ Public Class SQLCompact
         ' Load all fields if FieldsToUpdate is set to asterisk
         If TheClass.FieldsToUpdate = "*" Then TheClass.FieldsToUpdate = SQLCompact.Table_FieldNames(TableName, False, ",")
         Dim Command As String
-        Dim wh As String = ""
+        Dim sWhere As String = ""
         Select Case PrimaryKeyType
             Case FieldType.OfString
-                wh = " WHERE [" & PrimaryKey & "] = '" & Replace(PrimaryKeyValue, "'", "''") & "'"
+                sWhere = " WHERE [" & PrimaryKey & "] = '" & Replace(PrimaryKeyValue, "'", "''") & "'"
             Case FieldType.OfInteger, FieldType.OfLong
-                wh = " WHERE [" & PrimaryKey & "] = " & Val(PrimaryKeyValue)
+                sWhere = " WHERE [" & PrimaryKey & "] = " & Val(PrimaryKeyValue)
         End Select
-        Command = clsDL.BuildSelectCommand(TableName, TheClass.FieldsToUpdate, ",") & wh & ";"
+        Command = clsDL.BuildSelectCommand(TableName, TheClass.FieldsToUpdate, ",") & sWhere & ";"
         dt = OpenDataTable(Command)
         ' Load the DataTable into the class
         Dim Fields() As String = Strings.Split(TheClass.FieldsToUpdate, ",")
@@ -88,22 +88,19 @@ Public Class SQLCompact
         Dim sqlCommand As String
         Dim DateIndex As Integer
         Dim PropertyIndex As Integer
-        Dim KeyField As String = TableName
-        Dim PrimaryKeyField As String = PrimaryKey
-        Command = New SqlCeCommand
 
         If TheClass.ID = -1 Then
-            TheClass.ID = SQLCompact.TableMaxValue(KeyField, PrimaryKeyField) + 1
+            TheClass.ID = SQLCompact.TableMaxValue(TableName, PrimaryKey) + 1
             TheClass.IsNew = True
         End If
         ' Save Data Into Table
         TheClass.FieldsToUpdate = clsDL.MvRemoveBlanks(TheClass.FieldsToUpdate, ",")
         ' If Fields Value is an asterisk then all fields will be updated
-        If TheClass.FieldsToUpdate = "*" Then TheClass.FieldsToUpdate = Table_FieldNames(KeyField, False, ",")
+        If TheClass.FieldsToUpdate = "*" Then TheClass.FieldsToUpdate = Table_FieldNames(TableName, False, ",")
         If TheClass.IsNew = True Then
-            sqlCommand = clsDL.BuildInsertCommand(KeyField, TheClass.FieldsToUpdate, ",")
+            sqlCommand = clsDL.BuildInsertCommand(TableName, TheClass.FieldsToUpdate, ",")
         Else
-            sqlCommand = clsDL.BuildUpdateCommand(KeyField, TheClass.FieldsToUpdate, PrimaryKeyField, ",")
+            sqlCommand = clsDL.BuildUpdateCommand(TableName, TheClass.FieldsToUpdate, PrimaryKey, ",")
         End If
         Command = OpenCommand(sqlCommand)
         Dim Fields() As String = Strings.Split(TheClass.FieldsToUpdate, ",")
@@ -156,7 +153,6 @@ Public Class SQLCompact
             SQLCompact.RunQuery("CREATE TABLE Parameters (Parameter nvarchar(255) PRIMARY KEY, ParameterValue nvarchar (255))", True)
         End If
         Dim Command As SqlCeCommand
-        Command = New SqlCeCommand
         sKey = My.Computer.Name & "-" & sKey
         Dim Exists As Boolean = RecordExists("Parameters", "Parameter", sKey, "text")
         Dim sqlCommand As String
@@ -217,9 +213,9 @@ Public Class SQLCompact
 
     Public Shared Function DataTable_WriteToServer(ByVal dtTable As DataTable, ByVal Cn As SqlCeConnection) As Boolean
 
-        Using bc As New SqlCeConnection(Cn.ConnectionString)
-            bc.Open()
-            Dim cm As SqlCeCommand = OpenCommand(clsDL.BuildInsertCommand(dtTable.TableName, DataTableColumnNames(dtTable), ","), bc)
+        Using oCN As New SqlCeConnection(Cn.ConnectionString)
+            oCN.Open()
+            Dim cm As SqlCeCommand = OpenCommand(clsDL.BuildInsertCommand(dtTable.TableName, DataTableColumnNames(dtTable), ","), oCN)
             For Each r As DataRow In dtTable.Rows
                 cm.Parameters.Clear()
                 For Each c As DataColumn In dtTable.Columns
@@ -338,21 +334,21 @@ Public Class SQLCompact
         Dim fldSize As String
         Dim myTable As DataTable
         Dim myColumn As DataColumn
-        Dim sa() As String = {}
-        Dim sa2() As String = {}
-        Dim sa3() As String = {}
+        Dim arrNames() As String = {}
+        Dim arrTypes() As String = {}
+        Dim arrSizes() As String = {}
         Dim sqlCommand As String
         Dim totFields As Integer
         Dim primCols(0) As DataColumn
-        totFields = clsDL.StrParse(sa, FldNames, ",", -1)
-        clsDL.StrParse(sa2, FldTypes, ",", totFields)
-        clsDL.StrParse(sa3, FldSizes, ",", totFields)
+        totFields = clsDL.StrParse(arrNames, FldNames, ",", -1)
+        clsDL.StrParse(arrTypes, FldTypes, ",", totFields)
+        clsDL.StrParse(arrSizes, FldSizes, ",", totFields)
         myTable = New DataTable(tblName)
         For i = 1 To totFields
-            fldName = sa(i).Trim
-            fldType = sa2(i)
+            fldName = arrNames(i).Trim
+            fldType = arrTypes(i)
             If Len(fldType) = 0 Then fldType = "String"
-            fldSize = Val(sa3(i))
+            fldSize = Val(arrSizes(i))
             If fldSize = "0" Then fldSize = 255
             Dim iPos As Integer = clsDL.MvSearch(FldIndexes, fldName, ",")
             myColumn = New DataColumn
@@ -428,9 +424,7 @@ Public Class SQLCompact
         Dim lst() As String = list.ToArray
         If bFixNames = True Then
             For i As Integer = 0 To UBound(lst)
-                Dim k As String = lst(i)
-                k = clsDL.Iconv(k, "")
-                lst(i) = k
+                lst(i) = clsDL.Iconv(lst(i), "")
             Next
         End If
         DataSetColumnValues = Join(lst, Delim)
@@ -485,7 +479,7 @@ Public Class SQLCompact
         ' First load the pivot column names from the source DS
 
         Dim row, dRow As DataRow
-        Dim str, cField, Fields As String
+        Dim cField, Fields As String
 
         Dim TotFlds As Integer
         Dim r() As DataRow
@@ -551,9 +545,9 @@ Public Class SQLCompact
 
         Dim Exists As Boolean
         Dim PivotColumnName As String
-        Dim PivotIDValue As String
+        Dim SumValue As String
         For Each row In SourceDS.Tables(0).Rows
-            PivotIDValue = row(SumField).ToString
+            SumValue = row(SumField).ToString
             PivotColumnName = row(PivotColumn).ToString
             PivotColumnName = clsDL.Iconv(PivotColumnName, "")
             cField = ""
@@ -575,8 +569,8 @@ Public Class SQLCompact
                 Exists = True
             End If
             dRow("ID") = cField
-            dRow(PivotColumnName) = Val(dRow(PivotColumnName).ToString) + Val(PivotIDValue)
-            dRow(SumField) = Val(dRow(SumField).ToString) + Val(PivotIDValue)
+            dRow(PivotColumnName) = Val(dRow(PivotColumnName).ToString) + Val(SumValue)
+            dRow(SumField) = Val(dRow(SumField).ToString) + Val(SumValue)
             For k = 0 To TotFlds
                 fldName = Flds(k)
                 Select Case fldName.ToLower
@@ -584,8 +578,7 @@ Public Class SQLCompact
                     Case SumField.ToLower
                     Case PivotColumnName.ToLower
                     Case Else
-                        str = row(fldName).ToString
-                        dRow(fldName) = str
+                        dRow(fldName) = row(fldName).ToString
                 End Select
             Next
             If Exists = False Then
@@ -779,14 +772,12 @@ Public Class SQLCompact
     Public Overloads Shared Function RecordCount(ByVal TableName As String, ByVal KeyField As String) As Integer
         Dim DS As DataSet
         Dim r As DataRow
-        DS = New DataSet
         DS = OpenDataSet("select count(" & KeyField & ") as Records from [" & TableName & "]")
         r = DS.Tables(0).Rows(0)
         Return Val(r("Records").ToString)
     End Function
     Public Overloads Shared Function RecordCount(ByVal Qry As String) As Integer
         Dim DS As DataSet
-        DS = New DataSet
         DS = OpenDataSet(Qry)
         Return DS.Tables(0).Rows.Count
     End Function
@@ -810,7 +801,7 @@ Public Class SQLCompact
         Dim cFieldName As String
         Dim cFieldValue As Object
         Dim iPos As Long
-        Dim myValue As Boolean
+        Dim bExists As Boolean
 
         Dim DS As New DataSet
         iPos = clsDL.MvSearch(tbFields, IdxName, ",")
@@ -820,8 +811,8 @@ Public Class SQLCompact
         End If
 
         If MustExist = True Then
-            myValue = RecordExists(TbName, IdxName, idxValue, IdxType)
-            If myValue = False Then
+            bExists = RecordExists(TbName, IdxName, idxValue, IdxType)
+            If bExists = False Then
                 Exit Sub
             End If
         End If
@@ -884,8 +875,8 @@ Public Class SQLCompact
         Get
             If Len(_ConnectionString) > 0 Then Return _ConnectionString
             If UseDataFolder Then
-                Dim RemData As String = Files.File_Token(Database, Files.FileTokenType.FileName, "\", False)
-                Return "Data Source='|DataDirectory|\" & RemData & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
+                Dim sFileName As String = Files.File_Token(Database, Files.FileTokenType.FileName, "\", False)
+                Return "Data Source='|DataDirectory|\" & sFileName & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
             Else
                 Return "Data Source='" & Database & "'; LCID=1033; Password='" & PassWord & "'; Encrypt = True; Case Sensitive = " & IIf(CaseSensitive, "True", "False") & ";"
             End If
@@ -1106,7 +1097,6 @@ Public Class SQLCompact
         Dim Command As New SqlCeCommand("select * from [" & TblName & "]", Connection)
         Dim Reader As SqlCeDataReader = Command.ExecuteReader(CommandBehavior.KeyInfo)
         Dim schemaTable As DataTable = Reader.GetSchemaTable()
-        Dim kount As Integer = schemaTable.Rows.Count
         For Each myField As DataRow In schemaTable.Rows
             Dim c As ColumnDefinition = New ColumnDefinition
             c.AllowDBNull = myField("AllowDBNull").ToString
@@ -1138,7 +1128,6 @@ Public Class SQLCompact
         Dim Command As New SqlCeCommand("select * from [" & TblName & "]", cCN)
         Dim Reader As SqlCeDataReader = Command.ExecuteReader(CommandBehavior.KeyInfo)
         Dim schemaTable As DataTable = Reader.GetSchemaTable()
-        Dim kount As Integer = schemaTable.Rows.Count
         For Each myField As DataRow In schemaTable.Rows
             Dim c As ColumnDefinition = New ColumnDefinition
             c.AllowDBNull = myField("AllowDBNull").ToString
@@ -1218,16 +1207,16 @@ Public Class SQLCompact
         Return Convert.ToString(IIf(SDR.IsDBNull(SDR.GetOrdinal(rsFieldName)), "", SDR(rsFieldName))).Trim
     End Function
     Public Overloads Shared Function OpenDataSet(ByVal sourceSQL As String) As DataSet
-        Dim oCommand As SqlCeDataAdapter
-        oCommand = New SqlCeDataAdapter(sourceSQL, Connection)
+        Dim oAdapter As SqlCeDataAdapter
+        oAdapter = New SqlCeDataAdapter(sourceSQL, Connection)
         OpenDataSet = New DataSet
-        oCommand.Fill(OpenDataSet)
+        oAdapter.Fill(OpenDataSet)
     End Function
     Public Overloads Shared Function OpenDataSet(ByVal sourceSQL As String, ByRef cCn As SqlCeConnection) As DataSet
-        Dim oCommand As SqlCeDataAdapter
-        oCommand = New SqlCeDataAdapter(sourceSQL, cCn)
+        Dim oAdapter As SqlCeDataAdapter
+        oAdapter = New SqlCeDataAdapter(sourceSQL, cCn)
         OpenDataSet = New DataSet
-        oCommand.Fill(OpenDataSet)
+        oAdapter.Fill(OpenDataSet)
     End Function
     Public Overloads Shared Sub OpenDataSet(ByVal sourceSQL As String, ByRef cCn As SqlCeConnection, ByRef cDS As DataSet, ByRef cDA As SqlCeDataAdapter)
         Dim adp As SqlCeDataAdapter
@@ -1363,27 +1352,27 @@ Public Class SQLCompact
             Columns.Add(c)
         End Sub
         Public Sub CreateTable()
-            Dim s As String = ""
-            Dim z As String = ""
-            Dim u As String = ""
-            Dim v As String = ""
+            Dim sNames As String = ""
+            Dim sTypes As String = ""
+            Dim sSizes As String = ""
+            Dim sIndexes As String = ""
             Dim c As Column
             Dim j As Integer
             Dim totCols As Integer
             totCols = Columns.Count - 1
             For j = 0 To totCols
                 c = Columns(j)
-                s = s & c.Name & ","
-                z = z & c.Type.ToString & ","
-                u = u & c.Size & ","c
-                v = v & IIf(c.IsIndex, c.Name, "") & ","c
+                sNames = sNames & c.Name & ","
+                sTypes = sTypes & c.Type.ToString & ","
+                sSizes = sSizes & c.Size & ","c
+                sIndexes = sIndexes & IIf(c.IsIndex, c.Name, "") & ","c
             Next
 
-            s = clsDL.RemDelim(s, ",")
-            z = clsDL.RemDelim(z, ",")
-            u = clsDL.RemDelim(u, ",")
-            v = clsDL.MvRemoveDuplicates(v, ",")
-            DataTable = DataTable_Create(TableName, s, z, u, v, PrimaryKey, "", True)
+            sNames = clsDL.RemDelim(sNames, ",")
+            sTypes = clsDL.RemDelim(sTypes, ",")
+            sSizes = clsDL.RemDelim(sSizes, ",")
+            sIndexes = clsDL.MvRemoveDuplicates(sIndexes, ",")
+            DataTable = DataTable_Create(TableName, sNames, sTypes, sSizes, sIndexes, PrimaryKey, "", True)
 
         End Sub
         Public Enum ColumnTypeEnum
@@ -1433,14 +1422,12 @@ Public Class SQLCompact
         RunQuery("INSERT INTO [" & TargetTb & "] SELECT * FROM [" & SourceTb & "]", CN)
     End Sub
     Public Shared Sub OpenDS(ByVal strCommand As String, ByRef NewDS As DataSet)
-        Dim del As New SqlCeCommand
+        Dim cmd As SqlCeCommand = OpenCommand(strCommand)
         Dim dap As New SqlCeDataAdapter
-        del = OpenCommand(strCommand)
-        dap = New SqlCeDataAdapter
         NewDS = New DataSet
-        dap.SelectCommand = del
+        dap.SelectCommand = cmd
         dap.Fill(NewDS)
-        del.Connection.Close()
+        cmd.Connection.Close()
     End Sub
 
     Public Shared Function RecordExists(ByVal TableName As String, ByVal KeyField As String, ByVal KeyValue As String, Optional ByVal KeyType As String = "text") As Boolean
