@@ -52,10 +52,10 @@ Public Class MyDashboard
     ''' </summary>
     Sub BuildSelectCommand()
         Dim i As Integer = 0
-        Dim DF As String = ""
-        Dim TC As Integer = 0
+        Dim SelectFields As String = ""
+        Dim LastColumn As Integer = 0
         Dim cmd As String = ""
-        Dim tmpDF As String = ""
+        Dim ColumnFields As String = ""
         Dim j As Integer = 0
         Dim cnt As Integer = 0
         Dim FieldList() As String = {}
@@ -66,9 +66,9 @@ Public Class MyDashboard
         Me.ColumnFormats = New System.Text.StringBuilder
         Me.ColumnAlignment = New System.Text.StringBuilder
 
-        TC = Me.Columns.Count - 1
-        For i = 0 To TC
-            tmpDF = Me.Columns(i).DataField.Trim
+        LastColumn = Me.Columns.Count - 1
+        For i = 0 To LastColumn
+            ColumnFields = Me.Columns(i).DataField.Trim
 
             ' Each list gets one semicolon-separated entry per column, in Columns order.
             ' PrintToExcel matches entries by that position.
@@ -89,21 +89,21 @@ Public Class MyDashboard
 
             ' A text-and-image column puts two comma-separated fields here. Each field is
             ' bracket-quoted with any "]" doubled, so "a]b" becomes "[a]]b]".
-            If Len(tmpDF) Then
-                FieldList = Split(tmpDF, ",")
+            If Len(ColumnFields) Then
+                FieldList = Split(ColumnFields, ",")
                 cnt = UBound(FieldList)
                 For j = 0 To cnt
                     FieldName = FieldList(j)
-                    DF = DF & "[" & Replace(FieldName, "]", "]]") & "],"
+                    SelectFields = SelectFields & "[" & Replace(FieldName, "]", "]]") & "],"
                 Next
             End If
 
         Next
 
         ' The loop leaves a trailing comma after the last field.
-        DF = clsDL.RemDelim(DF, ",")
+        SelectFields = clsDL.RemDelim(SelectFields, ",")
 
-        cmd = "select " & IIf(Me.Top200 = True, "TOP 200 ", "") & DF.Trim & " from [" & Replace(Me.TableName, "]", "]]") & "]"
+        cmd = "select " & IIf(Me.Top200 = True, "TOP 200 ", "") & SelectFields.Trim & " from [" & Replace(Me.TableName, "]", "]]") & "]"
 
         ' Filter and OrderBy are appended exactly as given.
         If Len(Me.Filter) > 0 Then
@@ -198,9 +198,8 @@ Public Class MyDashboard
         Dim str As String = ""
         Dim ColAlignment As String = ""
         Dim ColFormat As String = ""
-        Dim ColDateTypes As String = ""
         Dim ExcelIcon As String = ""
-        Dim PdfFileName As String = ""
+        Dim ImageFile As String = ""
         Dim cellAlign As HorizontalAlignmentValues
         ' This title also becomes the file name, so colons are dropped and "\" becomes " - ".
         Dim FormattedTitle As String = Me.Title.Replace(":", "").Replace("\", " - ")
@@ -217,24 +216,10 @@ Public Class MyDashboard
         ' This is the last index, not a count. Three columns give 2 here and TotalColumns 3 below.
         TotalColumns = UBound(ColNames)
 
-        ColumnName = ""
-        i = 0
-
-        Dim t As String = ""
-        Dim sDataType As String = ""
+        Dim FieldName As String = ""
         Dim Align As String = ""
-        Dim FieldFormat As String = ""
 
         Dim oExcel As New MyExcel
-
-        PdfFileName = ""
-        Align = ""
-        t = ""
-        sDataType = ""
-        Align = ""
-        FieldFormat = ""
-        str = ""
-        ColAlignment = ""
 
         oExcel.Title = FormattedTitle
         oExcel.TargetFile = "~/Files/" & Files.File_CleanName(oExcel.Title) & ".xlsx"
@@ -273,33 +258,27 @@ Public Class MyDashboard
         For Each dr As DataRow In dt.Rows
             i = 0
             For Each dc As DataColumn In dt.Columns
-                t = dc.ColumnName
-                Select Case t.ToLower
+                FieldName = dc.ColumnName
+                Select Case FieldName.ToLower
                     ' Image fields have no header entry, and they do not advance i. This keeps i
                     ' aligned with the header lists.
                     Case "categoryimage", "budgetimage", "percentageimage"
                         ExcelIcon = dr(dc).ToString
 
-                        PdfFileName = "~/images/" & ExcelIcon & ".gif"
-                        Select Case t.ToLower
+                        ImageFile = "~/images/" & ExcelIcon & ".gif"
+                        Select Case FieldName.ToLower
                             Case "categoryimage"
                                 ' categoryimage is read before its text field, so i still points
                                 ' at that text column.
-                                oExcel.SetCellPicture(PdfFileName, cnt - 1, i)
+                                oExcel.SetCellPicture(ImageFile, cnt - 1, i)
                             Case "budgetimage", "percentageimage"
                                 ' budgetimage and percentageimage are read after their text field,
                                 ' which has already advanced i. Subtracting 1 points back at that
                                 ' text column.
-                                oExcel.SetCellPicture(PdfFileName, cnt - 1, i - 1)
+                                oExcel.SetCellPicture(ImageFile, cnt - 1, i - 1)
 
                         End Select
                     Case Else
-                        sDataType = ""
-                        FieldFormat = ""
-                        Align = ""
-                        ColAlignment = ""
-
-
                         ColFormat = ColFmts(i).Replace("{", "").Replace("}", "").Replace("0:", "")
                         ColAlignment = ColAligns(i)
                         ' i becomes 1-based here, which matches the spreadsheet column given to
@@ -308,7 +287,7 @@ Public Class MyDashboard
 
 
                         str = dr(dc).ToString.Trim
-                        Select Case t.ToLower
+                        Select Case FieldName.ToLower
                             Case "projectname"
                                 str = "    " & str
                         End Select

@@ -158,7 +158,7 @@ Public Class MyExcel
         Dim dp As New DataPointColor
         dp.SeriesPosition = SeriesPos
         dp.DataPointPosition = DataPointPos
-        dp.x = DataColor
+        dp.PointColor = DataColor
 
         ' Only records the request. The colour is applied when ChartRender runs, because the chart
         ' object does not exist before then.
@@ -524,7 +524,7 @@ Public Class MyExcel
         ' works on Chart. This class never clears DataPointColors, so a second render applies
         ' every earlier entry again.
         For Each dp In Me.DataPointColors
-            Me.SetDataPointColor(dp.SeriesPosition, dp.DataPointPosition, dp.x)
+            Me.SetDataPointColor(dp.SeriesPosition, dp.DataPointPosition, dp.PointColor)
         Next
 
         ' The chart is inserted last, after every option above has been set on it.
@@ -825,13 +825,13 @@ Public Class MyExcel
 #Region "Colours"
 
     ''' <summary>
-    ''' One queued colour for a single data point. x holds the colour, and positions are 1-based, as
-    ''' SetChartDataPointToDifferentColors uses them.
+    ''' One queued colour for a single data point. PointColor holds the colour, and positions are
+    ''' 1-based, as SetChartDataPointToDifferentColors uses them.
     ''' </summary>
     Public Class DataPointColor
         Property SeriesPosition As Integer
         Property DataPointPosition As Integer
-        Property x As Color
+        Property PointColor As Color
     End Class
 
     Public Sub AddColor(col As String)
@@ -1264,13 +1264,13 @@ Public Class MyExcel
         Dim ctr As Integer = 0
         Dim ln As Integer = Len(strValue)
         Dim pos As Integer = 0
-        Dim bP As String = ""
+        Dim sChar As String = ""
         Dim strTemp As String = ""
         For ctr = 1 To ln
-            bP = Mid(strValue, ctr, 1).ToUpper
-            pos = InStr(1, "ABCDEFGHIJKLMNOPQRSTUVWXYZ", bP)
+            sChar = Mid(strValue, ctr, 1).ToUpper
+            pos = InStr(1, "ABCDEFGHIJKLMNOPQRSTUVWXYZ", sChar)
             If pos > 0 Then
-                strTemp &= bP
+                strTemp &= sChar
             End If
         Next
         ExtractAlpha = strTemp
@@ -1284,13 +1284,13 @@ Public Class MyExcel
         Dim ctr As Integer = 0
         Dim ln As Integer = Len(strValue)
         Dim pos As Integer = 0
-        Dim bP As String = ""
+        Dim sChar As String = ""
         Dim strTemp As String = ""
         For ctr = 1 To ln
-            bP = Mid(strValue, ctr, 1).ToUpper
-            pos = InStr(1, "-0123456789", bP)
+            sChar = Mid(strValue, ctr, 1).ToUpper
+            pos = InStr(1, "-0123456789", sChar)
             If pos > 0 Then
-                strTemp &= bP
+                strTemp &= sChar
             End If
         Next
         ExtractNumbers = strTemp
@@ -1442,9 +1442,9 @@ Public Class MyExcel
                 ' character: pixels divided by 7, scaled to 1/256 units, minus 18, then back to
                 ' characters. Example: 70 px gives 10 * 256 = 2560, minus 18 is 2542, divided by
                 ' 256 is 9.9297.
-                Dim myWidth As Double = (((CType((mySize.Width / CType(7, Decimal)) * 256, Decimal) - 18D) / CType(256, Decimal)))
+                Dim myWidth As Double = (mySize.Width / 7D * 256 - 18D) / 256D
                 ' Adds 0.02 and rounds to two decimals, so 9.9297 becomes 9.95.
-                myWidth = Decimal.Round(CType(myWidth, Decimal) + CType(2, Decimal) / 100, 2)
+                myWidth = Decimal.Round(CDec(myWidth) + 2D / 100, 2)
                 ' char width(5.43) + padding (pixels=5/7) + gridlines(1)
                 If dblColumnWidth < myWidth Then dblColumnWidth = myWidth
                 ' With bUseHeaderOnly the loop stops after iStartRow, so only that one cell

@@ -177,8 +177,7 @@ Public Class PowerPoint
         'Slide ophalen en velden aanpassen
         Dim SlideNummer As Integer = 0
 
-        Dim fileName As String = Me.FileName
-        Using presentationDocument As PresentationDocument = PresentationDocument.Open(fileName, True)
+        Using presentationDocument As PresentationDocument = PresentationDocument.Open(FileName, True)
             If presentationDocument Is Nothing Then
                 Throw New ArgumentNullException("Error opening presentation")
             End If
@@ -223,14 +222,14 @@ Public Class PowerPoint
         If slidePart Is Nothing Then
             Throw New ArgumentNullException("slidePart error")
         End If
-        Dim textWritten As Integer = 0
+        Dim iPos As Integer = 0
         If (slidePart.Slide IsNot Nothing) Then
             For Each paragraph As Drawing.Paragraph In slidePart.Slide.Descendants(Of Drawing.Paragraph)()
                 For Each text As Drawing.Text In paragraph.Descendants(Of Drawing.Text)()
                     ' The match ignores case, and a hit replaces the placeholder within the text
                     ' run. Only the first matching run in each paragraph is changed.
-                    textWritten = InStr(1, text.Text.ToLower, placeHolder.ToLower)
-                    If textWritten > 0 Then
+                    iPos = InStr(1, text.Text.ToLower, placeHolder.ToLower)
+                    If iPos > 0 Then
                         text.Text = Replace(text.Text, placeHolder, Value, 1, -1, CompareMethod.Text)
                         Exit For
                     End If
