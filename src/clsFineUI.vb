@@ -11,17 +11,16 @@ Public Class clsFineUI
     Public Shared ParentPath As String = ""
 
     Public Shared Function File_Data(ByVal fu As FineUI.FileUpload) As String
-        Dim st As Stream = fu.PostedFile.InputStream
-        Dim sr As StreamReader = New StreamReader(st)
+        Dim sr As StreamReader = New StreamReader(fu.PostedFile.InputStream)
         Return sr.ReadToEnd
     End Function
 
     Public Shared Sub AddSplitButtonMenus(ByVal btParent As SplitButton, ByVal lstRecords As List(Of String), ByVal rptName As String)
-        Dim num As Integer
+        Dim Counter As Integer
         Dim id As String = ""
 
-        For num = 0 To lstRecords.Count - 1
-            id = lstRecords.Item(num)
+        For Counter = 0 To lstRecords.Count - 1
+            id = lstRecords.Item(Counter)
             ToolBar.AddSplitButtonMenuHyperLink(btParent, "menu-" & id, id, "frmReports.aspx?report=" & rptName.ToLower & "&id=" & WebSite.URLEncode(id), True, CType(1320, Icon), "", "_self")
         Next
 
@@ -32,11 +31,11 @@ Public Class clsFineUI
     End Sub
 
     Public Shared Sub AddSplitButtonMenus(ByVal btParent As SplitButton, ByVal lstRecords As List(Of String), ByVal strForm As String, ByVal strAction As String, Optional ByVal QueryField As String = "action", Optional PrefixCaption As String = "")
-        Dim num As Integer
+        Dim Counter As Integer
         Dim id As String = ""
 
-        For num = 0 To lstRecords.Count - 1
-            id = lstRecords.Item(num)
+        For Counter = 0 To lstRecords.Count - 1
+            id = lstRecords.Item(Counter)
             ToolBar.AddSplitButtonMenuHyperLink(btParent, QueryField & "-" & id, PrefixCaption & id, strForm & ".aspx?" & QueryField & "=" & strAction.ToLower & "&id=" & WebSite.URLEncode(id), True, CType(1320, Icon), "", "_self")
         Next
 
@@ -46,11 +45,11 @@ Public Class clsFineUI
         ToolBar.AddSplitButtonMenuHyperLink(btParent, "menu-" & strID, MenuCaption, strForm & ".aspx?" & strAction.ToLower & "=" & WebSite.URLEncode(strID), True, CType(1320, Icon), "", "_self")
     End Sub
     Public Shared Sub AddMenuHyperLinkButtonMenus(ByVal btParent As MenuHyperLink, ByVal lstRecords As List(Of String), ByVal rptName As String, Optional PrefixCaption As String = "")
-        Dim num As Integer
+        Dim Counter As Integer
         Dim id As String = ""
 
-        For num = 0 To lstRecords.Count - 1
-            id = lstRecords.Item(num)
+        For Counter = 0 To lstRecords.Count - 1
+            id = lstRecords.Item(Counter)
             ToolBar.AddMenuHyperLinkMenuHyperLink(btParent, "menu-" & id, PrefixCaption & id, "frmReports.aspx?report=" & rptName.ToLower & "&id=" & WebSite.URLEncode(id), True, CType(1320, Icon), "", "_self")
         Next
 
@@ -175,19 +174,19 @@ Public Class clsFineUI
     Public Shared Function MvFromMv(ByVal strOriginalMv As String, ByVal startPos As Integer, Optional ByVal NumOfItems As Integer = -1, Optional ByVal Delim As String = "") As String
         Dim X, maxX As Integer
         Dim strLocalData(0) As String
-        Dim n1 As Integer
+        Dim ItemCount As Integer
 
         MvFromMv = ""
         If Len(Delim) = 0 Then
             Delim = Chr(253)
         End If
-        n1 = StrParse(strLocalData, strOriginalMv, Delim, -1)
+        ItemCount = StrParse(strLocalData, strOriginalMv, Delim, -1)
 
         If NumOfItems = -1 Then
-            maxX = n1
+            maxX = ItemCount
         Else
             If NumOfItems = -2 Then
-                maxX = n1 - 1
+                maxX = ItemCount - 1
             Else
                 maxX = startPos + NumOfItems - 1
             End If
@@ -1223,10 +1222,10 @@ Public Class clsFineUI
         End Sub
 
         Public Shared Function GetCheckedIDs(ByRef tvParent As FineUI.Tree) As List(Of String)
-            Dim lst As TreeNode
+            Dim nNode As TreeNode
             Dim nCheckedKeys As New List(Of String)
-            For Each lst In tvParent.GetCheckedNodes
-                nCheckedKeys.Add(lst.NodeID)
+            For Each nNode In tvParent.GetCheckedNodes
+                nCheckedKeys.Add(nNode.NodeID)
             Next
             Return nCheckedKeys
         End Function
@@ -1243,7 +1242,7 @@ Public Class clsFineUI
 
 
         Public Shared Sub SetCheckIDsFromMV(ByVal tvParent As FineUI.Tree, ByVal NodeKeys As String, Optional ByVal bCheck As Boolean = True, Optional Delim As String = ";")
-            Dim n1 As Integer = 0
+            Dim nMax As Integer = 0
             Dim i As Integer = 0
             Dim BoxID As String = ""
             Dim xNode As TreeNode
@@ -1252,8 +1251,8 @@ Public Class clsFineUI
             If Len(NodeKeys.Trim) = 0 Then Exit Sub
 
             Dim vData() As String = Split(NodeKeys, Delim)
-            n1 = vData.Length - 1
-            For i = 0 To n1
+            nMax = vData.Length - 1
+            For i = 0 To nMax
                 BoxID = vData(i)
                 xNode = tvParent.FindNode(BoxID.ToLower)
                 If TypeName(xNode) <> "Nothing" Then

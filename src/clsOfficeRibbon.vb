@@ -986,8 +986,8 @@ Public Class clsOfficeRibbon
     ''' </summary>
     Private Function ButtonEnabled(ByVal btnID As String) As Boolean
         If UsePermissions = False Then Return True
-        Dim l As Int32 = clsDL.MvSearch(Permissions, btnID, ";")
-        If l = 0 Then Return False
+        Dim iPos As Int32 = clsDL.MvSearch(Permissions, btnID, ";")
+        If iPos = 0 Then Return False
         Return True
 
     End Function
